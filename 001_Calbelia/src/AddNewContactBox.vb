@@ -1,0 +1,15 @@
+Imports System.Windows
+Public Class AddNewContactBox
+
+    Public Shared Function Show() As Object
+
+        Dim AddNewContactWindow As New WindowAddClient
+        AddNewContactWindow.Owner = Application.Current.Windows(0)
+
+        Dim Mresult As Object = AddNewContactWindow.ShowDialog
+
+        Return Mresult
+
+    End Function
+
+End Class

@@ -1,0 +1,7 @@
+''' <summary>
+''' SharedItems takes the implicit value 1.
+''' </summary>
+Public Enum ListType
+    DownloadableItems = 0
+    SharedItems
+End Enum

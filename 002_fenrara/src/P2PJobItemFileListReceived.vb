@@ -1,0 +1,33 @@
+Public Class P2PJobItemFileListReceived
+    Inherits P2PJobItemP2P
+    Implements IP2PJobItemFileListReceived
+
+    Private _ShareList As List(Of FileListItem)
+    Sub New(_From As String, Subject As String, Body As String)
+        MyBase.New(_From, Subject, Body)
+        ' Starts empty, so saving without setting a list passes on an empty one.
+        _ShareList = New List(Of FileListItem)
+    End Sub
+
+
+    Public Property ShareList() As List(Of FileListItem) Implements IP2PJobItemFileListReceived.ShareList
+        Get
+            Return _ShareList
+        End Get
+        Set(ByVal value As List(Of FileListItem))
+            _ShareList = value
+        End Set
+    End Property
+
+    Public Sub SaveFileList() Implements IP2PJobItemFileListReceived.SaveFileList
+        ' Errors are caught and dropped, so callers cannot tell whether saving worked.
+        Try
+            If _ShareList Is Nothing Then Exit Sub
+            FileListManager.SaveShareFileList(Me.From.ToUpper(), _ShareList, ListType.DownloadableItems)
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+End Class
