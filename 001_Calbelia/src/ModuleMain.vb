@@ -54,6 +54,11 @@ Module ModuleMain
                 CalbeliaSettings.Save()
             End If
 
+            ' The engine reads these by name from My.Settings
+            For Each name As String In {"SmtpServer", "SmtpPort", "SmtpSSL", "SmtpAuth", "PopServer", "PopPort", "PopSSL", "DLFolder", "AutoOpenFolder", "INTERVALBETWEENINCOMINGMESSAGECHECK", "INTERVALBETWEENPROCESSSAMEBLOCKREQUEST", "MAILSTORAGESIZE"}
+                My.Settings(name) = GetType(CalbeliaSettings).GetField(name).GetValue(Nothing)
+            Next
+
             ' Initiate Calbelia 
             CalbeliaClient = New fenrara.Client(POPCredentialUsername, POPCredentialPassword, ClientID, ClientPassword, SessionDebug, SessionLog, My.Settings, LoginErrorCode, URLDOWNLOADCOMPLETED, MailServerOnDisk)
 
@@ -76,7 +81,7 @@ Module ModuleMain
                 CalbeliaClient.LoadBlockPeerList()
 
                 ' Start the background checks
-                StartupThread = New Threading.Thread(AddressOf StartupBack)
+                StartupThread = New Thread(AddressOf StartupBack)
                 StartupThread.Start()
 
                 ' Function return

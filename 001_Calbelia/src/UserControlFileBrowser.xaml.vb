@@ -43,14 +43,14 @@ Public Class UserControlFileBrowser
     Public Sub Init(ByVal _peerID As String, ByVal TypeOfList As ListType)
         peerID = _peerID
 
-        If TypeOfList = ListType.UploadList Then
+        If TypeOfList = ListType.SharedItems Then
             AddHandler ActualPath.PathChanged, AddressOf Path_PathChanged
 
             mFileExplorer.ListType = TypeOfList
-            mFileExplorer.SelectedFileList = FileListManager.GetShareFileList(peerID, ListType.UploadList)
+            mFileExplorer.SelectedFileList = FileListManager.GetShareFileList(peerID, ListType.SharedItems)
 
             Me.mFileExplorer.LoadDrivesList()
-        ElseIf TypeOfList = ListType.DownloadList Then
+        ElseIf TypeOfList = ListType.DownloadableItems Then
             AddHandler Me.ActualPath.PathChanged, AddressOf Path_DownloadPathChanged
 
             Me.mFileExplorer.ListType = TypeOfList
@@ -68,11 +68,11 @@ Public Class UserControlFileBrowser
 #End Region
 
     Public Sub ReloadShareList()
-        Me.mFileExplorer.SelectedFileList = FileListManager.GetShareFileList(peerID, ListType.UploadList)
+        Me.mFileExplorer.SelectedFileList = FileListManager.GetShareFileList(peerID, ListType.SharedItems)
     End Sub
 
     Private Sub RefreshUI()
-        Init(peerID, ListType.UploadList)
+        Init(peerID, ListType.SharedItems)
     End Sub
 
     Private Sub Path_PathChanged(ByVal NewPath As String)
@@ -100,16 +100,16 @@ Public Class UserControlFileBrowser
     ''' </summary>
     Private Sub mFileExplorer_ItemSelected(ByVal itemSelected As FileSystemItem) Handles mFileExplorer.ItemSelected
         Try
-            If mFileExplorer.ListType = ListType.UploadList Then
+            If mFileExplorer.ListType = ListType.SharedItems Then
 
                 Dim newShare As FileListItem
                 newShare.FileName = itemSelected.ItemName
                 newShare.FileNameAndPath = itemSelected.ItemPathName
                 newShare.FileSize = itemSelected.SizeValue
                 If itemSelected.Selected = True Then
-                    FileListManager.AddShareToFileList(peerID, newShare, ListType.UploadList)
+                    FileListManager.AddShareToFileList(peerID, newShare, ListType.SharedItems)
                 Else
-                    FileListManager.RemoveShareFromFileList(peerID, newShare, ListType.UploadList)
+                    FileListManager.RemoveShareFromFileList(peerID, newShare, ListType.SharedItems)
                 End If
                 _isUploadListModified = True
             Else

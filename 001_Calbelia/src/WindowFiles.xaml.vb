@@ -56,8 +56,8 @@ Public Class WindowFiles
         Me.PeerID = PeerID
         LabelPeer.Content = Me.PeerID
 
-        UploadFileBrowser.Init(PeerID, ListType.Shared)
-        DownloadFileBrowser.Init(PeerID, ListType.Download)
+        UploadFileBrowser.Init(PeerID, ListType.SharedItems)
+        DownloadFileBrowser.Init(PeerID, ListType.DownloadableItems)
 
         'Setup gestione nuova lista Download
         AddHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardDownloadJobAdded, AddressOf BlackBoardDownloadJobAddedHandler
@@ -367,7 +367,7 @@ Public Class WindowFiles
 
     Private Sub UploadFileBrowser_RemoveEntireFolder(ByVal FolderName As String) Handles UploadFileBrowser.RemoveEntireFolder
         If MessageBox.Show("Remove shares", "Do you really want to remove ALL shares from the selected folder (" & FolderName & ")?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
-            FileListManager.RemoveAllShareInFolder(_peerID, FolderName, ListType.Shared)
+            FileListManager.RemoveAllShareInFolder(_peerID, FolderName, ListType.SharedItems)
         End If
         ' The share list is reloaded whether or not the user confirmed.
         UploadFileBrowser.ReloadShareList()
@@ -387,7 +387,7 @@ Public Class WindowFiles
 
             ' New files are merged into the existing share list for this peer. A missing list
             ' is treated as empty.
-            Dim totalfile As List(Of FileListItem) = FileListManager.GetShareFileList(PeerID, ListType.Shared)
+            Dim totalfile As List(Of FileListItem) = FileListManager.GetShareFileList(PeerID, ListType.SharedItems)
             If totalfile Is Nothing Then totalfile = New List(Of FileListItem)
             For Each fileShared As String In shareFileList
                 Dim NewFileItem As FileListItem
@@ -398,7 +398,7 @@ Public Class WindowFiles
                 NewFileItem.FileSize = New IO.FileInfo(fileShared).Length
                 FileListManager.AddShareToFileList(PeerID, NewFileItem, totalfile)
             Next
-            FileListManager.SaveShareFileList(PeerID, totalfile, ListType.Shared)
+            FileListManager.SaveShareFileList(PeerID, totalfile, ListType.SharedItems)
 
             UploadFileBrowser.ReloadShareList()
         End If

@@ -811,6 +811,7 @@ Public Class WindowMain
         Try
             Dim myname As String = "user.config"
             Dim configFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Calbelia"
+            Directory.CreateDirectory(configFolder)
 
             If Not File.Exists(configFolder + "\" + myname) Then
                 tw = New XmlTextWriter(configFolder + "\" + myname, Nothing)
@@ -1002,7 +1003,7 @@ Public Class WindowMain
                 Call ModifyStatus(False)
                 configNotOk = True
                 MessageBox.Show("Calbelia", "Wrong attachment size." + vbCrLf + "Please modify it and try again.", MessageBoxButton.OK)
-            Case fenrara.CalbeliaAck.OK
+            Case fenrara.CalbeliaAck.Success
                 Call ModifyStatus(True)
                 CanvasLogged.Visibility = Visibility.Hidden
                 CanvasConnect.Visibility = Visibility.Visible
@@ -1196,8 +1197,8 @@ Public Class WindowMain
                 End If
                 Me.Visibility = Windows.Visibility.Visible
                 Dim helper As New WindowInteropHelper(Me)
-                SendMessage(helper.Handle, &H5, New IntPtr(Me.ActualWidth), _
-                    New IntPtr(Me.ActualHeight))
+                SendMessage(helper.Handle, &H5, New IntPtr(CInt(Me.ActualWidth)), _
+                    New IntPtr(CInt(Me.ActualHeight)))
                 Me.Topmost = True
                 Me.Topmost = False
 

@@ -28,7 +28,7 @@ Public Class P2PJobItemFileListRequest
             ' nests inside ShareList.
             mySerializer.Serialize(myWriter, DownloadableItems)
             'DO NOT INDENT
-            textWriter.Write(myWriter.ToString().Remove(0, myWriter.ToString().IndexOf(vbCrLf)))
+            textWriter.Write(myWriter.ToString().Remove(0, myWriter.ToString().IndexOf(myWriter.NewLine)))
         End If
         textWriter.WriteLine("</ShareList>" & vbCrLf)
         textWriter.WriteLine("</Info>")

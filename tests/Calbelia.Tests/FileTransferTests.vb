@@ -1,0 +1,95 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' File lists, downloads and uploads between two authorized clients over the local mail servers.
+''' Bob shares a file smaller than a block and one of four blocks (three whole and a short last).
+''' </summary>
+Public Class FileTransferTests
+    Implements IDisposable
+
+    Private Alice As PeerHost
+    Private ReadOnly Bob As PeerHost
+    Private ReadOnly Bobs As String = PeerHost.Id("bob")
+    Private ReadOnly SmallFile As String
+    Private ReadOnly BigFile As String
+
+    Public Sub New()
+        PeerHost.EmptyMailboxes()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "calbelia-bob")
+        Directory.CreateDirectory(folder)
+        SmallFile = WriteRandomFile(Path.Combine(folder, "small.txt"), 1000)
+        BigFile = WriteRandomFile(Path.Combine(folder, "big.bin"), 3 * fenrara.Constants.DEFAULTBLOCKSIZE + 1000)
+        Alice = PeerHost.Create("alice")
+        Bob = PeerHost.Create("bob")
+        Alice.Start("alice")
+        Bob.Start("bob")
+        PeerHost.Authorize(Alice, "alice", Bob, "bob")
+        Bob.Share(PeerHost.Id("alice"), SmallFile)
+        Bob.Share(PeerHost.Id("alice"), BigFile)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Alice.Stop()
+        Bob.Stop()
+    End Sub
+
+    Private Shared Function WriteRandomFile(ByVal name As String, ByVal size As Long) As String
+        Dim data(CInt(size) - 1) As Byte
+        Call New Random().NextBytes(data)
+        File.WriteAllBytes(name, data)
+        Return name
+    End Function
+
+    ''' <summary>
+    ''' Where a download of the file lands: its path kept under Alice's download folder.
+    ''' </summary>
+    Private Function Downloaded(ByVal file As String) As String
+        Return CStr(Alice.Get("PathDownload")) & file.TrimStart("/"c)
+    End Function
+
+    <Fact>
+    Public Sub FileListReachesPeer()
+        Assert.True(CBool(Alice.Call("RefreshFileListAsync", Bobs, True)))
+        Assert.True(Alice.WaitFor("RemoteFileListUpdated:" & Bobs & ":2"))
+        Assert.Equal({SmallFile, BigFile}, Alice.RemoteFiles(Bobs))
+        Assert.False(CBool(Alice.Call("RefreshFileListAsync", Bobs, False)))
+    End Sub
+
+    <Fact>
+    Public Sub SecondDownloadWaitsLockedAndBothLandEqual()
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Alice.Call("StartFileDownload", Bobs, SmallFile, True)
+        Assert.StartsWith("L", Alice.DownloadStatus(Bobs, SmallFile))
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, BigFile) Is Nothing, 120))
+        Assert.Equal(File.ReadAllBytes(BigFile), File.ReadAllBytes(Downloaded(BigFile)))
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, SmallFile) Is Nothing))
+        Assert.Equal(File.ReadAllBytes(SmallFile), File.ReadAllBytes(Downloaded(SmallFile)))
+    End Sub
+
+    <Fact>
+    Public Sub AbortDeletesPartialFileAndPeersRequests()
+        Bob.Call("SetPauseUploadRequestCheck", True)
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Assert.True(PeerHost.WaitUntil(Function() Bob.UploadRequests(BigFile) = 4))
+        Assert.Equal("9999", Alice.DownloadStatus(Bobs, BigFile))
+        Alice.Call("AbortFileDownload", Bobs, BigFile)
+        Assert.Null(Alice.DownloadStatus(Bobs, BigFile))
+        Assert.Empty(Directory.GetFiles(CStr(Alice.Call("GetPathTempDownloadedFiles"))))
+        Assert.True(PeerHost.WaitUntil(Function() Bob.UploadRequests(BigFile) = 0))
+    End Sub
+
+    <Fact>
+    Public Sub QueuedDownloadResumesInNewClient()
+        Alice.Stop()
+        Alice = PeerHost.Create("alice", keepData:=True)
+        Alice.Start("alice", startLoops:=False)
+        Alice.Call("StartFileDownload", Bobs, SmallFile, True)
+        Alice.Stop()
+        Alice = PeerHost.Create("alice", keepData:=True)
+        Alice.Start("alice")
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, SmallFile) Is Nothing))
+        Assert.Equal(File.ReadAllBytes(SmallFile), File.ReadAllBytes(Downloaded(SmallFile)))
+    End Sub
+
+End Class
