@@ -61,6 +61,7 @@ Public Class EngineRulesTests
         download.AddBlock(Block(2, reader.GetBlockAndMD5(2)))
         download.AddBlock(Block(1, reader.GetBlockAndMD5(1)))
         Assert.Equal("110", download.ReceivedBlockStatus)
+        Assert.Equal("2/3 blocks (" & (200 / 3).ToString("0.0") & " %)", download.Status)
         Assert.Null(completed)
         download.AddBlock(Block(3, reader.GetBlockAndMD5(3)))
         reader.FinalizeRead()

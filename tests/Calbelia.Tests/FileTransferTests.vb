@@ -49,11 +49,14 @@ Public Class FileTransferTests
     End Function
 
     <Fact>
-    Public Sub FileListReachesPeer()
-        Assert.True(CBool(Alice.Call("RefreshFileListAsync", Bobs, True)))
+    Public Sub FileListReachesPeerAskedOrNot()
+        Assert.True(CBool(Alice.Call("RefreshFileListAsync", Bobs, False)))
         Assert.True(Alice.WaitFor("RemoteFileListUpdated:" & Bobs & ":2"))
         Assert.Equal({SmallFile, BigFile}, Alice.RemoteFiles(Bobs))
         Assert.False(CBool(Alice.Call("RefreshFileListAsync", Bobs, False)))
+        Bob.Share(PeerHost.Id("alice"), WriteRandomFile(SmallFile & ".copy", 10))
+        Bob.Call("ForceSendFileList", PeerHost.Id("alice"))
+        Assert.True(Alice.WaitFor("RemoteFileListUpdated:" & Bobs & ":3"))
     End Sub
 
     <Fact>
@@ -77,6 +80,54 @@ Public Class FileTransferTests
         Assert.Null(Alice.DownloadStatus(Bobs, BigFile))
         Assert.Empty(Directory.GetFiles(CStr(Alice.Call("GetPathTempDownloadedFiles"))))
         Assert.True(PeerHost.WaitUntil(Function() Bob.UploadRequests(BigFile) = 0))
+    End Sub
+
+    <Fact>
+    Public Sub UserStartsQueuedDownloadNow()
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Alice.Call("StartFileDownload", Bobs, SmallFile, True)
+        Alice.Call("StopFileDownload", Bobs, BigFile)
+        Alice.Call("UnlockFileDownload", Bobs, SmallFile)
+        Assert.Equal(SmallFile, Alice.Call("IsDownloadingFromPeer", Bobs))
+        Assert.StartsWith("L", Alice.DownloadStatus(Bobs, BigFile))
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, SmallFile) Is Nothing))
+        Assert.Equal(File.ReadAllBytes(SmallFile), File.ReadAllBytes(Downloaded(SmallFile)))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveAllDownloadsAbortsEveryFileOfPeer()
+        Bob.Call("SetPauseUploadRequestCheck", True)
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Alice.Call("StartFileDownload", Bobs, SmallFile, True)
+        Assert.True(PeerHost.WaitUntil(Function() Bob.UploadRequests(BigFile) = 4))
+        Alice.Call("AbortAllDownloads", Bobs)
+        Assert.Null(Alice.DownloadStatus(Bobs, BigFile))
+        Assert.Null(Alice.DownloadStatus(Bobs, SmallFile))
+        Assert.True(PeerHost.WaitUntil(Function() Bob.UploadRequests(BigFile) = 0))
+    End Sub
+
+    ''' <summary>
+    ''' Resending makes the pending blocks needed, the next file check asks them again, and the
+    ''' owner keeps one request per block.
+    ''' </summary>
+    <Fact>
+    Public Sub ResendAsksPendingBlocksAgain()
+        Bob.Call("SetPauseUploadRequestCheck", True)
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Assert.True(PeerHost.WaitUntil(Function() Bob.UploadRequests(BigFile) = 4))
+        Alice.Call("SetPauseFileCheck", True)
+        Threading.Thread.Sleep(1500)
+        Alice.Call("ResendPendingRequestBlock", Bobs)
+        Assert.Equal("0000", Alice.DownloadStatus(Bobs, BigFile))
+        Bob.Call("PauseClient")
+        Alice.Call("SetPauseFileCheck", False)
+        Assert.True(PeerHost.WaitUntil(Function() PeerHost.MessageCount("bob") = 1))
+        Assert.Equal("9999", Alice.DownloadStatus(Bobs, BigFile))
+        Bob.Call("ResumeClient")
+        Bob.Call("SetPauseUploadRequestCheck", True)
+        Assert.True(PeerHost.WaitUntil(Function() PeerHost.MessageCount("bob") = 0))
+        Threading.Thread.Sleep(1000)
+        Assert.Equal(4, Bob.UploadRequests(BigFile))
     End Sub
 
     <Fact>

@@ -100,6 +100,23 @@ Public Class LoginAndContactsTests
     End Sub
 
     <Fact>
+    Public Sub RemovedContactIsNoLongerAnswered()
+        Alice.Start("alice")
+        Bob.Start("bob")
+        PeerHost.Authorize(Alice, "alice", Bob, "bob")
+        Bob.Call("RemoveAuthorizedPeer", PeerHost.Id("alice"))
+        Assert.True(Bob.HasEvent("PeerRemoved:" & PeerHost.Id("alice")))
+        Assert.Empty(DirectCast(Bob.Get("AuthPeerList"), List(Of String)))
+        Bob.Call("PauseClient")
+        Alice.Call("RefreshFileListAsync", PeerHost.Id("bob"), True)
+        Assert.True(PeerHost.WaitUntil(Function() PeerHost.MessageCount("bob") = 1))
+        Bob.Call("ResumeClient")
+        Assert.True(PeerHost.WaitUntil(Function() PeerHost.MessageCount("bob") = 0))
+        Threading.Thread.Sleep(3000)
+        Assert.False(Alice.HasEvent("RemoteFileListUpdated:" & PeerHost.Id("bob") & ":0"))
+    End Sub
+
+    <Fact>
     Public Sub ListsComeBackInNewClient()
         Alice.Start("alice")
         Bob.Start("bob")
