@@ -446,7 +446,7 @@ Public Class Client
 
         Public Sub [Stop]()
             Running = False
-            If LoopThread IsNot Nothing AndAlso LoopThread IsNot Thread.CurrentThread Then LoopThread.Join(10000)
+            If LoopThread IsNot Nothing AndAlso LoopThread IsNot Thread.CurrentThread Then LoopThread.Join(3000)
         End Sub
 
         Private Sub Run()

@@ -42,11 +42,7 @@ Public Class ChangePropertyAction
             target.SetValue(Dp, Value)
             Return
         End If
-        Dim Info As PropertyInfo = TargetType.GetProperty(Name, BindingFlags.Public Or BindingFlags.Instance)
-        If Info Is Nothing OrElse Not Info.CanWrite Then
-            Throw New ArgumentException("Writable property '" & Name & "' was not found on type " & TargetType.FullName & ".")
-        End If
-        Info.SetValue(target, Value, Nothing)
+        TargetType.GetProperty(Name, BindingFlags.Public Or BindingFlags.Instance).SetValue(target, Value, Nothing)
     End Sub
 
 End Class

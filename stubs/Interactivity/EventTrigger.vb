@@ -13,15 +13,12 @@ Public Class EventTrigger
     Inherits DependencyObject
 
     Private _EventName As String
-    Private _AssociatedObject As DependencyObject
-    Private HookedEvent As EventInfo
-    Private Handler As [Delegate]
+    Private AssociatedObject As DependencyObject
 
     Public ReadOnly Property Actions As New Collection(Of TriggerAction)
 
     ''' <summary>
-    ''' The name of the event to listen to. Changing it while attached moves the handler to the
-    ''' new event.
+    ''' The event is hooked once both the name and the element are known.
     ''' </summary>
     Public Property EventName() As String
         Get
@@ -29,55 +26,25 @@ Public Class EventTrigger
         End Get
         Set(ByVal value As String)
             _EventName = value
-            If _AssociatedObject IsNot Nothing Then
-                Unhook()
-                Hook()
-            End If
+            Hook()
         End Set
     End Property
 
-    Public ReadOnly Property AssociatedObject() As DependencyObject
-        Get
-            Return _AssociatedObject
-        End Get
-    End Property
-
     Friend Sub Attach(ByVal obj As DependencyObject)
-        If _AssociatedObject IsNot Nothing Then
-            Throw New InvalidOperationException("The trigger is already attached to an element.")
-        End If
-        _AssociatedObject = obj
+        AssociatedObject = obj
         Hook()
     End Sub
 
-    Friend Sub Detach()
-        Unhook()
-        _AssociatedObject = Nothing
-    End Sub
-
     Private Sub Hook()
-        If String.IsNullOrEmpty(_EventName) Then Return
-        Dim Info As EventInfo = _AssociatedObject.GetType().GetEvent(_EventName)
-        If Info Is Nothing Then
-            Throw New ArgumentException("Event '" & _EventName & "' was not found on type " & _AssociatedObject.GetType().FullName & ".")
-        End If
+        If AssociatedObject Is Nothing OrElse String.IsNullOrEmpty(_EventName) Then Return
+        Dim Info As EventInfo = AssociatedObject.GetType().GetEvent(_EventName)
         Dim Method As MethodInfo = GetType(EventTrigger).GetMethod("OnEvent", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Handler = [Delegate].CreateDelegate(Info.EventHandlerType, Me, Method)
-        Info.AddEventHandler(_AssociatedObject, Handler)
-        HookedEvent = Info
-    End Sub
-
-    Private Sub Unhook()
-        If HookedEvent IsNot Nothing Then
-            HookedEvent.RemoveEventHandler(_AssociatedObject, Handler)
-            HookedEvent = Nothing
-            Handler = Nothing
-        End If
+        Info.AddEventHandler(AssociatedObject, [Delegate].CreateDelegate(Info.EventHandlerType, Me, Method))
     End Sub
 
     Private Sub OnEvent(ByVal sender As Object, ByVal e As EventArgs)
         For Each Action As TriggerAction In Actions
-            Action.Invoke(_AssociatedObject, e)
+            Action.Invoke(AssociatedObject, e)
         Next
     End Sub
 

@@ -3,8 +3,7 @@ Imports System.Collections.ObjectModel
 Imports System.Windows
 
 ''' <summary>
-''' The triggers of one element. A trigger is attached to the element when it is added and
-''' detached when it is removed.
+''' The triggers of one element. A trigger is attached to the element when it is added.
 ''' </summary>
 Public Class TriggerCollection
     Inherits Collection(Of EventTrigger)
@@ -18,24 +17,6 @@ Public Class TriggerCollection
     Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As EventTrigger)
         MyBase.InsertItem(index, item)
         item.Attach(Owner)
-    End Sub
-
-    Protected Overrides Sub SetItem(ByVal index As Integer, ByVal item As EventTrigger)
-        Me(index).Detach()
-        MyBase.SetItem(index, item)
-        item.Attach(Owner)
-    End Sub
-
-    Protected Overrides Sub RemoveItem(ByVal index As Integer)
-        Me(index).Detach()
-        MyBase.RemoveItem(index)
-    End Sub
-
-    Protected Overrides Sub ClearItems()
-        For Each Trigger As EventTrigger In Me
-            Trigger.Detach()
-        Next
-        MyBase.ClearItems()
     End Sub
 
 End Class
