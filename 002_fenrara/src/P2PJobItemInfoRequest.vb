@@ -35,15 +35,11 @@ Public Class P2PJobItemInfoRequest
         If Not IsSharedWithSender(_FilePathName) OrElse Not IO.File.Exists(_FilePathName) Then Return 0
         Dim reader As FileManagerReader = GenerateFileReaderFromFile(attachmentSize, _FilePathName)
         Try
-            Dim sent As Boolean
-            If reader.IsFileSmallerThanAttachment Then
-                Dim started As Date = Now
-                Dim data() As Byte = reader.GetBlockAndMD5(1)
-                sent = smtpManager.SendMessageSSL(smtpUser, _from, InfoBody("INFOANDDATARECEIVED", "FilePathName", _FilePathName, "FileSize", reader.FileLength, "TotalBlocks", reader.NumberOfBlocks, "LastBlockSize", reader.NumberOfBytesOfLastBlock), True, False, "block1", data)
-                _uploadSpeed = KBPerSecond(data.Length, started)
-            Else
-                sent = smtpManager.SendMessageSSL(smtpUser, _from, InfoBody("INFORECEIVED", "FilePathName", _FilePathName, "FileSize", reader.FileLength, "TotalBlocks", reader.NumberOfBlocks, "LastBlockSize", reader.NumberOfBytesOfLastBlock), False, False, "")
-            End If
+            Dim whole As Boolean = reader.IsFileSmallerThanAttachment
+            Dim started As Date = Now
+            Dim data() As Byte = If(whole, reader.GetBlockAndMD5(1), Nothing)
+            Dim sent As Boolean = smtpManager.SendMessageSSL(smtpUser, _from, InfoBody(If(whole, "INFOANDDATARECEIVED", "INFORECEIVED"), "FilePathName", _FilePathName, "FileSize", reader.FileLength, "TotalBlocks", reader.NumberOfBlocks, "LastBlockSize", reader.NumberOfBytesOfLastBlock), whole, False, "block1", data)
+            If whole Then _uploadSpeed = KBPerSecond(data.Length, started)
             If sent Then Return CInt(reader.NumberOfBlocks) Else Return 0
         Finally
             reader.FinalizeRead()
