@@ -13,20 +13,21 @@ if [ -n "$need" ]; then
   apt-get install -y -qq --no-install-recommends $need >/dev/null
 fi
 postconf -e "inet_interfaces = loopback-only" "mydestination = localhost" "myhostname = localhost" \
-  "inet_protocols = ipv4" "message_size_limit = 20480000" "mailbox_size_limit = 0"
+  "inet_protocols = ipv4" "message_size_limit = 20480000" "mailbox_size_limit = 0" \
+  "home_mailbox = Maildir/"
 cat > /etc/dovecot/local.conf <<'CONF'
 protocols = pop3
 listen = 127.0.0.1
 ssl = no
 disable_plaintext_auth = no
 auth_username_format = %n
-mail_location = mbox:~/mail:INBOX=/var/mail/%u
+mail_location = maildir:~/Maildir
 CONF
 for u in alice bob; do
   id "$u" >/dev/null 2>&1 || useradd -m -s /bin/false "$u"
   echo "$u:secret" | chpasswd
-  : > "/var/mail/$u"; chown "$u:mail" "/var/mail/$u"; chmod 660 "/var/mail/$u"
-  rm -rf "/home/$u/mail"
+  rm -rf "/home/$u/Maildir"
+  install -d -o "$u" -m 700 "/home/$u/Maildir" "/home/$u/Maildir/cur" "/home/$u/Maildir/new" "/home/$u/Maildir/tmp"
 done
 if postfix status >/dev/null 2>&1; then postfix reload >/dev/null 2>&1; else postfix start >/dev/null 2>&1; fi
 if pgrep -x dovecot >/dev/null; then doveadm reload; else dovecot; fi

@@ -20,7 +20,7 @@ Public Class CalbeliaSettings
     Public Shared DiffUserName As String
     Public Shared Property DiffPassword As String
         Get
-            Return ModuleMain.DecryptSring(ConvertBase64ToString(_DiffPassword))
+            Return ModuleMain.DecryptSring(ConvertBase64ToString(_DiffPassword), True)
         End Get
         Set(ByVal value As String)
             _DiffPassword = ConvertStringToBase64(ModuleMain.CryptSring(value, True))
@@ -32,7 +32,7 @@ Public Class CalbeliaSettings
     Public Shared UserName As String
     Public Shared Property Password As String
         Get
-            Return ModuleMain.DecryptSring(ConvertBase64ToString(_Password))
+            Return ModuleMain.DecryptSring(ConvertBase64ToString(_Password), True)
         End Get
         Set(ByVal value As String)
             _Password = ConvertStringToBase64(ModuleMain.CryptSring(value, True))

@@ -226,6 +226,7 @@ Public Class WindowFiles
         TabDownload.IsEnabled = True
         AddHandler ModuleMain.CalbeliaClient.UploadProgressChanged, AddressOf UploadProgressChangedHandler
         AddHandler ModuleMain.CalbeliaClient.DownloadProgressChanged, AddressOf DownloadProgressChangedHandler
+        AddHandler ModuleMain.CalbeliaClient.RemoteFileListUpdated, AddressOf RemoteFileListUpdatedHandler
 
         RefreshUI()
 
@@ -433,6 +434,21 @@ Public Class WindowFiles
         Catch ex As Exception
 
         End Try
+    End Sub
+
+    Private Sub RemoteFileListUpdatedHandler(ByVal PeerID As String, ByVal FileList As SortedList(Of String, FileListItem))
+        Try
+            Application.Current.Dispatcher.Invoke(New HandleRefreshDownloadListDelegate(AddressOf RefreshDownloadList), PeerID, FileList)
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The engine has saved the peer's new list: the download browser is drawn again from it.
+    ''' </summary>
+    Private Sub RefreshDownloadList(ByVal PeerID As String, ByVal FileList As SortedList(Of String, FileListItem))
+        If PeerID.ToUpper = Me.PeerID.ToUpper Then DownloadFileBrowser.mFileExplorer.CreateDownloadList(Me.PeerID)
     End Sub
 
     Private Sub DownloadCompletedHandler(ByVal PeerID As String)

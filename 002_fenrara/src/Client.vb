@@ -78,7 +78,8 @@ Public Class Client
     Private WithEvents _blackBoard As New BlackBoardMessage
     ''' <summary>
     ''' Serialises the loops' work on the blackboard and the lists. The GUI's calls don't take it,
-    ''' so a handler that waits for the GUI thread can never wait for it.
+    ''' and StopClient waits for it only a short while, so a handler that waits for the GUI thread
+    ''' can't hang the program.
     ''' </summary>
     Private ReadOnly JobLock As New Object
     ''' <summary>
@@ -393,18 +394,26 @@ Public Class Client
     End Sub
 
     ''' <summary>
-    ''' Ends the loops, then saves the jobs and the lists.
+    ''' Ends the loops, then saves the jobs and the lists. A loop still at work may be waiting for
+    ''' the window that called this, holding JobLock: the saving waits for it only a short while.
     ''' </summary>
     Public Sub StopClient() Implements IClient.StopClient
-        StopPOPCheck()
-        StopJobToDoCheck()
-        StopFileCheck()
-        StopUploadRequestCheck()
-        SyncLock JobLock
+        Dim checks() As CheckLoop = {_popCheck, _jobToDoCheck, _fileCheck, _uploadRequestCheck}
+        For Each check As CheckLoop In checks
+            check.Stop(0)
+        Next
+        Dim waitUntil As Date = Now.AddSeconds(3)
+        For Each check As CheckLoop In checks
+            check.Stop(CInt(Math.Max(0, (waitUntil - Now).TotalMilliseconds)))
+        Next
+        Dim locked As Boolean = Monitor.TryEnter(JobLock, 1000)
+        Try
             _blackBoard.SaveJobs()
             SaveUIDLList()
             SavePeerLists()
-        End SyncLock
+        Finally
+            If locked Then Monitor.Exit(JobLock)
+        End Try
     End Sub
 
     Public Sub PauseClient() Implements IClient.PauseClient
@@ -444,9 +453,12 @@ Public Class Client
             LoopThread.Start()
         End Sub
 
-        Public Sub [Stop]()
+        ''' <summary>
+        ''' Tells the loop to end and waits for it wait milliseconds at most.
+        ''' </summary>
+        Public Sub [Stop](Optional ByVal wait As Integer = 3000)
             Running = False
-            If LoopThread IsNot Nothing AndAlso LoopThread IsNot Thread.CurrentThread Then LoopThread.Join(3000)
+            If LoopThread IsNot Nothing AndAlso LoopThread IsNot Thread.CurrentThread Then LoopThread.Join(wait)
         End Sub
 
         Private Sub Run()

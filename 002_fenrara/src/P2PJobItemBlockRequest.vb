@@ -1,9 +1,12 @@
+Imports System.ComponentModel
+
 ''' <summary>
 ''' A peer asks for one block of a file shared with it; the upload loop answers it with SendBlock.
 ''' </summary>
 Public Class P2PJobItemBlockRequest
     Inherits P2PJobItemP2P
     Implements IP2PJobItemBlockRequest
+    Implements INotifyPropertyChanged
 
     Private _FilePathName As String
     Private _FileSize As Long
@@ -15,6 +18,8 @@ Public Class P2PJobItemBlockRequest
     Private _PausedSince As Date
     Private _SendBlockInProgress As Boolean
     Private _uploadSpeed As Double
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Sub New(ByVal From As String, ByVal Subject As String, ByVal Body As String)
         MyBase.New(From, Subject, Body)
@@ -90,6 +95,7 @@ Public Class P2PJobItemBlockRequest
         Set(ByVal value As Boolean)
             If value AndAlso Not _Paused Then _PausedSince = Now
             _Paused = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Status"))
         End Set
     End Property
 
@@ -99,6 +105,7 @@ Public Class P2PJobItemBlockRequest
         End Get
         Set(ByVal value As Boolean)
             _SendBlockInProgress = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Status"))
         End Set
     End Property
 

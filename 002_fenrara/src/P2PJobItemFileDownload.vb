@@ -1,3 +1,4 @@
+Imports System.ComponentModel
 Imports System.IO
 
 ''' <summary>
@@ -9,6 +10,7 @@ Public Class P2PJobItemFileDownload
     Inherits P2PJobItem
     Implements IP2PJobItemFileDownload
     Implements IComparable
+    Implements INotifyPropertyChanged
 
     Private _FileCode As String
     Private _FileOwner As String
@@ -31,6 +33,17 @@ Public Class P2PJobItemFileDownload
 
     Public Event DownloadProgress(ByVal PeerId As String, ByVal status As String) Implements IP2PJobItemFileDownload.DownloadProgress
     Public Event DownloadCompleted(ByVal PeerId As String) Implements IP2PJobItemFileDownload.DownloadCompleted
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    ''' <summary>
+    ''' Tells the job's row in the window that what it shows has changed.
+    ''' </summary>
+    Private Sub NotifyPropertyChanged(ByVal ParamArray names() As String)
+        For Each name As String In names
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
+        Next
+    End Sub
 
     ''' <summary>
     ''' Without a FileCode, one is made from owner and path: a positive number, so that it also
@@ -190,6 +203,7 @@ Public Class P2PJobItemFileDownload
         End Get
         Set(ByVal value As Boolean)
             _Locked = value
+            NotifyPropertyChanged("Status", "ButtonStartStatus", "ButtonAbortStatus")
         End Set
     End Property
 
@@ -236,6 +250,7 @@ Public Class P2PJobItemFileDownload
         Me._InfoLoaded = True
         Me._WaitingInfoArrival = False
         RaiseEvent DownloadProgress(_FileOwner, Me._ReceivedBlockStatus)
+        NotifyPropertyChanged("Status", "PercentageCompleted")
     End Sub
 
     Public Sub LoadInfoAndData(ByVal jobItem As P2PJobItemInfoAndDataReceived) Implements IP2PJobItemFileDownload.LoadInfoAndData
@@ -273,6 +288,7 @@ Public Class P2PJobItemFileDownload
         _ReceivedBlockStatus = New String(status)
         RequestTimes.Remove(number)
         RaiseEvent DownloadProgress(_FileOwner, _ReceivedBlockStatus)
+        NotifyPropertyChanged("Status", "PercentageCompleted")
         If _ReceivedBlockStatus.Replace("1", "") = String.Empty Then Complete()
     End Sub
 

@@ -94,6 +94,41 @@ Public Class EngineRulesTests
         Assert.Equal("010", reloaded.ReceivedBlockStatus)
     End Sub
 
+    ''' <summary>
+    ''' The window's rows follow their jobs: a block that arrives changes the active download's
+    ''' progress, its end unlocks the owner's next download (its buttons change), and pausing an
+    ''' upload changes its status.
+    ''' </summary>
+    <Fact>
+    Public Sub RowsHearOfBlocksUnlockAndPause()
+        Dim reader As New FileManagerReader(WriteFile("c.bin", 2500), 1000)
+        Dim board As New BlackBoardMessage()
+        Dim active As New P2PJobItemFileDownload("OWNER", "C:\docs\c.bin", Nothing)
+        Dim queued As New P2PJobItemFileDownload("OWNER", "C:\docs\d.bin", Nothing) With {.Locked = True}
+        Dim upload As New P2PJobItemBlockRequest("PEER", "CALBELIA BLOCKREQUEST", "<Info/>")
+        Dim changed As New List(Of String)
+        Dim record As ComponentModel.PropertyChangedEventHandler = Sub(sender As Object, e As ComponentModel.PropertyChangedEventArgs) changed.Add(DirectCast(sender, P2PJobItem).UID & "." & e.PropertyName)
+        ' Through the classes' events: under Mono a cast to an interface of the download loads PresentationCore.
+        AddHandler active.PropertyChanged, record
+        AddHandler queued.PropertyChanged, record
+        AddHandler upload.PropertyChanged, record
+        For Each job As P2PJobItem In {active, queued, upload}
+            board.AddItem(job)
+        Next
+        active.AddBlock(Block(1, reader.GetBlockAndMD5(1)))
+        Assert.Equal({active.UID & ".Status", active.UID & ".PercentageCompleted"}, changed.Distinct)
+        changed.Clear()
+        active.AddBlock(Block(2, reader.GetBlockAndMD5(2)))
+        active.AddBlock(Block(3, reader.GetBlockAndMD5(3)))
+        reader.FinalizeRead()
+        board.RemoveItemToRemove()
+        board.UnlockDownloadJob("OWNER")
+        Assert.False(queued.Locked)
+        Assert.Subset(New HashSet(Of String)(changed), New HashSet(Of String)({queued.UID & ".Status", queued.UID & ".ButtonStartStatus", queued.UID & ".ButtonAbortStatus"}))
+        board.LockUploadJobs("PEER")
+        Assert.Contains(upload.UID & ".Status", changed)
+    End Sub
+
     <Fact>
     Public Sub FileListKeepsOneEntryPerPathAndRemovesWholeFolders()
         Assert.Null(FileListManager.GetShareFileList("nobody@test", ListType.SharedItems))

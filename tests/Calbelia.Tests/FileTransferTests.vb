@@ -143,4 +143,25 @@ Public Class FileTransferTests
         Assert.Equal(File.ReadAllBytes(SmallFile), File.ReadAllBytes(Downloaded(SmallFile)))
     End Sub
 
+    ''' <summary>
+    ''' Logging off while the job loop waits in a handler for the window: StopClient returns
+    ''' within seconds and saves the download as it stands (queued again, its blocks asked).
+    ''' </summary>
+    <Fact>
+    Public Sub StopClientDoesNotWaitForHandlerAndSavesJobs()
+        Bob.Call("SetPauseUploadRequestCheck", True)
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, BigFile) = "9999"))
+        Alice.HoldHandlersUntilStopped()
+        Alice.Call("RefreshFileListAsync", Bobs, False)
+        Assert.True(Alice.WaitFor("RemoteFileListUpdated:" & Bobs & ":2"))
+        Alice.Call("StopFileDownload", Bobs, BigFile)
+        Dim started As Date = Now
+        Alice.Stop()
+        Assert.InRange((Now - started).TotalSeconds, 0, 10)
+        Alice = PeerHost.Create("alice", keepData:=True)
+        Alice.Start("alice", startLoops:=False)
+        Assert.Equal("L9999", Alice.DownloadStatus(Bobs, BigFile))
+    End Sub
+
 End Class

@@ -19,6 +19,8 @@ Public Class PeerHost
     Private WithEvents Peer As Client
     Private ReadOnly Events As New List(Of String)
     Public LoginErrorCode As Integer
+    Private HoldHandlers As Boolean
+    Private ReadOnly Stopped As New ManualResetEvent(False)
 
     ''' <summary>
     ''' user@localhost in a new domain; its folder is emptied first unless keepData.
@@ -108,6 +110,15 @@ Public Class PeerHost
 
     Public Sub [Stop]()
         If Peer IsNot Nothing Then Peer.StopClient()
+        Stopped.Set()
+    End Sub
+
+    ''' <summary>
+    ''' From now on the RemoteFileListUpdated handler waits until Stop has returned (30 s at most),
+    ''' as a window's Dispatcher.Invoke waits for the UI thread that is logging off.
+    ''' </summary>
+    Public Sub HoldHandlersUntilStopped()
+        HoldHandlers = True
     End Sub
 
     Private Sub Record(ByVal text As String)
@@ -151,6 +162,7 @@ Public Class PeerHost
 
     Private Sub Peer_RemoteFileListUpdated(ByVal PeerID As String, ByVal FileList As SortedList(Of String, FileListItem)) Handles Peer.RemoteFileListUpdated
         Record("RemoteFileListUpdated:" & PeerID & ":" & FileList.Count)
+        If HoldHandlers Then Stopped.WaitOne(30000)
     End Sub
 
     Private Sub Peer_IdleTrigger() Handles Peer.IdleTrigger
