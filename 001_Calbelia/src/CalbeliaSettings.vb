@@ -54,11 +54,12 @@ Public Class CalbeliaSettings
     Public Shared MAILSTORAGESIZE As Integer
     Public Shared CurrentVersion As String
 
-    ' Function to save settings
+    ' Function to save settings: True once they are on disk
     Public Shared Function Save() As Boolean
         Try
             Dim FileName As String = "user.config"
             Dim FolderName As String = CStr(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)) + "\Calbelia"
+            IO.Directory.CreateDirectory(FolderName)
             Dim file As XmlTextWriter
             file = New XmlTextWriter(FolderName & "\" & FileName & ".temp", Nothing)
             file.WriteStartElement("Settings")
@@ -91,8 +92,9 @@ Public Class CalbeliaSettings
             Else
                 IO.File.Move(FolderName & "\" & FileName & ".temp", FolderName & "\" & FileName)
             End If
+            Return True
         Catch ex As Exception
-
+            Return False
         End Try
     End Function
 

@@ -24,7 +24,7 @@ Module ModuleMain
     Public Const ActuallyInstalledVersion As String = "RC1 (build 1605)"
 
     ' Defines the URLXML to download the update info file
-    Public Const URLXMLURLDOWNLOADCOMPLETED As String = "http://www.update-server.example/info.xml"
+    Public Const URLXMLURLDOWNLOADCOMPLETED As String = "https://www.update-server.example/info.xml"
     Public LastReleasedVersion As String = String.Empty
     Public FileListUpdate As String = String.Empty
     Public UpdatePath As String = String.Empty

@@ -325,7 +325,7 @@ Public Class PeerItem
         Try
             Dim TotUpload As Integer
             If ModuleMain.CalbeliaClient.BlackBoardJobToDo.CounterOfUploadJobDone.ContainsKey(Me.PeerName.ToUpper) Then
-                TotUpload = ModuleMain.CalbeliaClient.BlackBoardJobToDo.CounterOfUploadJobDone(Me.PeerName)
+                TotUpload = ModuleMain.CalbeliaClient.BlackBoardJobToDo.CounterOfUploadJobDone(Me.PeerName.ToUpper)
             End If
             Dim RemainingJobs As Integer
             RemainingJobs = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(fenrara.P2PJobItemBlockRequest), Me.PeerName).Count

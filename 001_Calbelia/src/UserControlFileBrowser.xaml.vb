@@ -132,6 +132,7 @@ Public Class UserControlFileBrowser
                 mFileExplorer.RefreshSelectedCollection()
             End If
         Catch ex As Exception
+            MessageBox.Show("", ex.Message, System.Windows.MessageBoxButton.OK, System.Windows.Window.GetWindow(Me))
         End Try
 
     End Sub

@@ -210,6 +210,22 @@ Public Class WindowFiles
         ' The window is removed from the open-window table only when the close goes ahead. The
         ' key is the upper-case peer ID.
         ModuleMain.CollectionOfWindowPeer.Remove(PeerID.ToUpper)
+        ' The client and its jobs no longer call this window once it is closed.
+        RemoveHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardDownloadJobAdded, AddressOf BlackBoardDownloadJobAddedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardDownloadJobRemoved, AddressOf BlackBoardDownloadJobRemovedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardDownloadJobChanged, AddressOf BlackBoardDownloadJobChangedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardUploadJobAdded, AddressOf BlackBoardUploadJobAddedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardUploadJobRemoved, AddressOf BlackBoardUploadJobRemovedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.UploadProgressChanged, AddressOf UploadProgressChangedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.DownloadProgressChanged, AddressOf DownloadProgressChangedHandler
+        RemoveHandler ModuleMain.CalbeliaClient.RemoteFileListUpdated, AddressOf RemoteFileListUpdatedHandler
+        UnhookDownloadingJob()
+    End Sub
+
+    Private Sub UnhookDownloadingJob()
+        If downloadingJob Is Nothing Then Exit Sub
+        RemoveHandler downloadingJob.DownloadProgress, AddressOf DownloadProgressChangedHandler
+        RemoveHandler downloadingJob.DownloadCompleted, AddressOf DownloadCompletedHandler
     End Sub
 
     Private Sub WindowFiles_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
@@ -288,7 +304,8 @@ Public Class WindowFiles
         Else
             LabelDownload.Content = "File in download (" & fileDowlaoding & ")"
             ' The current job's progress and completion events are hooked here so the block
-            ' bar follows it.
+            ' bar follows it; the job hooked before is unhooked first, so each is hooked once.
+            UnhookDownloadingJob()
             downloadingJob = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetDownloadJob(PeerID, fileDowlaoding)
             AddHandler downloadingJob.DownloadProgress, AddressOf DownloadProgressChangedHandler
             AddHandler downloadingJob.DownloadCompleted, AddressOf DownloadCompletedHandler
@@ -333,9 +350,10 @@ Public Class WindowFiles
             ' of 6.67, so block i starts at CInt(i * 6.67) and takes 7 characters. The last
             ' block starts at 993 and ends exactly at 1000.
             Dim statusSegmentLength As Double = BlockStatus.Length / NumberOfBlocks
-            ' If the list box already holds items, the existing BlockItem objects are updated
-            ' in place and nothing is added. New items are created only when the list is
-            ' empty, which the empty-status branch above guarantees after a clear.
+            ' If the list box already holds one item per block, the existing BlockItem objects
+            ' are updated in place and nothing is added. Otherwise (a new width or status
+            ' length) the list is cleared and the items are created again.
+            If Blocks.Count <> NumberOfBlocks Then Blocks.Clear()
             Dim newItem As Boolean = (ListBoxBlocks.Items.Count = 0)
             For i As Integer = 0 To NumberOfBlocks - 1
                 Dim currentBlock As BlockItem
@@ -379,10 +397,12 @@ Public Class WindowFiles
             Dim shareFileList As New List(Of String)
             Try
                 ' The file list is built completely before anything is saved. If the 10000
-                ' limit or an IO error is hit, the method exits and the share list stays
-                ' untouched.
+                ' limit or an IO error is hit, the user is told, the method exits and the
+                ' share list stays untouched.
                 LoadAllListAndFolders(FolderName, shareFileList)
             Catch ex As Exception
+                ' The too-many-files case has shown its own message.
+                If TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is IO.IOException Then MessageBox.Show("Share all files", ex.Message, MessageBoxButton.OK, Me)
                 Exit Sub
             End Try
 
@@ -479,6 +499,8 @@ Public Class WindowFiles
     End Sub
 
     Private Sub DownloadSelectedItems()
+        ' With nothing selected there is nothing to start.
+        If DownloadFileBrowser.mFileExplorer.SelectedFileList.Count = 0 Then Exit Sub
         ' More than 100 selected files are refused outright. From 11 to 100 the user must
         ' confirm, and 10 or fewer are queued without asking.
         If DownloadFileBrowser.mFileExplorer.SelectedFileList.Count > 100 Then
@@ -492,6 +514,7 @@ Public Class WindowFiles
             ModuleMain.CalbeliaClient.StartFileDownload(_peerID, FileItem.FileNameAndPath, True)
         Next
         ' Only the first selected file's job is hooked for progress updates.
+        UnhookDownloadingJob()
         downloadingJob = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetDownloadJob(_peerID, DownloadFileBrowser.mFileExplorer.SelectedFileList(0).FileNameAndPath)
         If downloadingJob IsNot Nothing Then AddHandler downloadingJob.DownloadProgress, AddressOf DownloadProgressChangedHandler
 

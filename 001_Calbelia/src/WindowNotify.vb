@@ -41,10 +41,14 @@ Partial Public Class WindowNotify
     End Sub
 
     Private Sub WindowNotify_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        StartCloseAnimation()
+        ' A close before the fade has ended waits for it: the fade's end closes the window.
+        If Opacity > 0 Then
+            e.Cancel = True
+            StartCloseAnimation()
+        End If
     End Sub
     Private Sub WindowNotify_Deactivated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Deactivated
-        StartCloseAnimation()
+        If Opacity > 0 Then StartCloseAnimation()
     End Sub
 
     Private Sub WindowNotify_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded

@@ -86,10 +86,11 @@ Partial Public Class WindowSetup
 
             CalbeliaSettings.MAILSTORAGESIZE = CVal(TextBoxMAILSTORAGESIZE.Text)
 
-            ' Save runs only after every field is assigned; any exception before it skips the save
-            ' without a message.
-            CalbeliaSettings.Save()
+            ' Save runs only after every field is assigned; a failure, or an exception before it,
+            ' is shown to the user.
+            If Not CalbeliaSettings.Save() Then MessageBox.Show("", "The settings could not be saved.", Windows.MessageBoxButton.OK, Me)
         Catch ex As Exception
+            MessageBox.Show("", "The settings could not be saved (" & ex.Message & ").", Windows.MessageBoxButton.OK, Me)
         End Try
     End Sub
 
@@ -101,23 +102,25 @@ Partial Public Class WindowSetup
     Private Sub ButtonSaveProperty_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonSaveProperty.Click
         Try
             SaveServerProperty()
-            ' The Run value "Calbelia" is written or removed to match the saved option. The
-            ' Finally below closes the window even when saving or the registry access fails.
+            ' The Run value "Calbelia" of the current user, which needs no elevation, is written or
+            ' removed to match the saved option. The Finally below closes the window even when
+            ' saving or the registry access fails; a registry failure is shown first.
             If CalbeliaSettings.StartOnWindowsStartup = True Then
                 Dim key As RegistryKey
-                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
-                ' The path is quoted so spaces survive, e.g. "C:\Program
-                ' Files\Calbelia\calbelia.exe".
-                key.SetValue("Calbelia", """" & System.Environment.CurrentDirectory & "\calbelia.exe""")
+                key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+                ' The program's own path, quoted so spaces survive, e.g. "C:\Program
+                ' Files\Calbelia\calbelia.exe", whatever the working folder.
+                key.SetValue("Calbelia", """" & System.Windows.Forms.Application.ExecutablePath & """")
                 key.Close()
             Else
                 Dim key As RegistryKey
-                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+                key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
                 ' False means no exception is raised when the value does not exist.
                 key.DeleteValue("Calbelia", False)
                 key.Close()
             End If
         Catch ex As Exception
+            MessageBox.Show("", "The start with Windows could not be set (" & ex.Message & ").", Windows.MessageBoxButton.OK, Me)
         Finally
             Me.Close()
         End Try
@@ -284,12 +287,17 @@ Partial Public Class WindowSetup
         userkey = Registry.CurrentUser
         userkey = userkey.OpenSubKey("Software\\Microsoft\\Internet Account Manager\\Accounts")
         If userkey Is Nothing Then Return Nothing
-        For Each subkey In userkey.GetSubKeyNames
-            Dim pop3User As Object = userkey.OpenSubKey(subkey).GetValue("POP3 User Name")
-            If pop3User IsNot Nothing AndAlso pop3User.ToString.ToLower.Contains("@" & mailDomain) Then
-                Return userkey.OpenSubKey(subkey).GetValue(name)
-            End If
-        Next
+        ' Each key opened here is closed before the function returns.
+        Using userkey
+            For Each subkey In userkey.GetSubKeyNames
+                Using account As RegistryKey = userkey.OpenSubKey(subkey)
+                    Dim pop3User As Object = account.GetValue("POP3 User Name")
+                    If pop3User IsNot Nothing AndAlso pop3User.ToString.ToLower.Contains("@" & mailDomain) Then
+                        Return account.GetValue(name)
+                    End If
+                End Using
+            Next
+        End Using
         Return Nothing
     End Function
 

@@ -40,7 +40,7 @@ Partial Public Class WindowUpdate
             Dim Files As String() = FileListToDownload.Split(";"c)
             For Each File As String In Files
                 FileInDownload = File
-                System.IO.File.Delete(Environment.CurrentDirectory & "\" & FileInDownload & ".old")
+                System.IO.File.Delete(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload & ".old")
 
                 fileClient = New WebClient
                 Try
@@ -48,11 +48,15 @@ Partial Public Class WindowUpdate
                     myObject(0) = "Downloading " & FileInDownload & "..."
                     System.Windows.Application.Current.Dispatcher.Invoke(New HandleUpdateFile(AddressOf UpdateLabel), myObject)
 
-                    fileClient.DownloadFileAsync(New Uri(UpdatePath & File), Environment.CurrentDirectory & "\" & File & ".new")
+                    ' Only over HTTPS, whose certificate check vouches for the server.
+                    If New Uri(UpdatePath & File).Scheme <> Uri.UriSchemeHttps Then Throw New WebException("the update path is not HTTPS")
+                    ' Set before the download starts: a fast download's completion resets it.
                     WaitDownload = True
+                    fileClient.DownloadFileAsync(New Uri(UpdatePath & File), System.Windows.Forms.Application.StartupPath & "\" & File & ".new")
                     While WaitDownload = True
                         Threading.Thread.Sleep(500)
                     End While
+                    fileClient.Dispose()
                 Catch ex As Exception
                     Dim myObject(0) As Object
                     myObject(0) = "Download failed (" & ex.Message & ")"
@@ -110,9 +114,12 @@ Partial Public Class WindowUpdate
             End If
             If e.Error Is Nothing Then
                 Try
-                    System.IO.File.Move(Environment.CurrentDirectory & "\" & FileInDownload, Environment.CurrentDirectory & "\" & FileInDownload & ".old")
-                    System.IO.File.Move(Environment.CurrentDirectory & "\" & FileInDownload & ".new", Environment.CurrentDirectory & "\" & FileInDownload)
+                    ' A file new to the program has no original to keep.
+                    If System.IO.File.Exists(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload) Then System.IO.File.Move(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload, System.Windows.Forms.Application.StartupPath & "\" & FileInDownload & ".old")
+                    System.IO.File.Move(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload & ".new", System.Windows.Forms.Application.StartupPath & "\" & FileInDownload)
                 Catch ex As Exception
+                    ' The original goes back in place.
+                    If System.IO.File.Exists(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload & ".old") AndAlso Not System.IO.File.Exists(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload) Then System.IO.File.Move(System.Windows.Forms.Application.StartupPath & "\" & FileInDownload & ".old", System.Windows.Forms.Application.StartupPath & "\" & FileInDownload)
                     Success = False
                 End Try
             End If

@@ -127,7 +127,7 @@ Public Class WindowMain
 
             doc = New XmlDocument()
             doc.XmlResolver = Nothing
-            doc.Load("http://www.updates.example/info.xml")
+            doc.Load("https://www.updates.example/info.xml")
 
             ' validation of the xml file
             If doc.NodeType = XmlNodeType.Document Then
@@ -263,7 +263,7 @@ Public Class WindowMain
                     Dim fileToDelete As String
                     Dim filesToDelete() As String
 
-                    filesToDelete = IO.Directory.GetFiles(Environment.CurrentDirectory, "*.old")
+                    filesToDelete = IO.Directory.GetFiles(System.Windows.Forms.Application.StartupPath, "*.old")
 
                     For Each fileToDelete In filesToDelete
                         System.IO.File.Delete(fileToDelete)
@@ -292,7 +292,7 @@ Public Class WindowMain
             End If
 
         Catch ex As Exception
-
+            MessageBox.Show("", ex.Message, MessageBoxButton.OK, CType(Me, Window))
         End Try
 
     End Sub
@@ -594,7 +594,7 @@ Public Class WindowMain
 
         Select Case SelectedPeer.Status
             Case PeerItem.PeerState.AUTHORIZED
-                If Not ModuleMain.CollectionOfWindowPeer.ContainsKey(SelectedPeer.PeerName) Then
+                If Not ModuleMain.CollectionOfWindowPeer.ContainsKey(SelectedPeer.PeerName.ToUpper) Then
                     myWait = New Wait()
 
                     myWait.SetValue(Window.LeftProperty, CType(150, Double))
@@ -607,7 +607,7 @@ Public Class WindowMain
                     Dim LeftPos As Integer = Me.Left - myPeerWindow.Width + 39
                     If LeftPos < 0 Then
                         LeftPos = Me.Left + Me.Width - 39
-                        If LeftPos + myPeerWindow.ActualWidth > SystemParameters.PrimaryScreenWidth Then
+                        If LeftPos + myPeerWindow.Width > SystemParameters.PrimaryScreenWidth Then
                             myPeerWindow.Left = Me.Left - (myPeerWindow.Width - Me.Width) / 2
                         Else
                             myPeerWindow.Left = Me.Left + Me.Width - 39
@@ -1036,7 +1036,7 @@ Public Class WindowMain
         LayoutRoot.Children.Remove(myWait)
         myWait = Nothing
 
-        If peerToPeerSessionAlreadyRequested And configNotOk Then
+        If configNotOk Then
             Dim mydialog As New WindowSetup
             mydialog.Owner = Me
             mydialog.ShowDialog()
@@ -1078,20 +1078,25 @@ Public Class WindowMain
     End Sub
 
     Private Sub ModifyStatus(Online As Boolean)
+        ' The icon shown so far is let go once replaced; each new one is read whole from its stream.
+        Dim previousIcon As System.Drawing.Icon = calbeliaNotifyIcon.Icon
         If Online Then
-            Dim iconStream As Stream = Application.GetResourceStream(New Uri("pack://application:,,,/calbelia;component/_Online.ico")).Stream
-            calbeliaNotifyIcon.Icon = New System.Drawing.Icon(iconStream)
+            Using iconStream As Stream = Application.GetResourceStream(New Uri("pack://application:,,,/calbelia;component/_Online.ico")).Stream
+                calbeliaNotifyIcon.Icon = New System.Drawing.Icon(iconStream)
+            End Using
             calbeliaNotifyIcon.Text = "Calbelia"
             Me.ButtonMinimize.Visibility = Windows.Visibility.Collapsed
             connectedToServer = True
         Else
-            Dim iconStream As Stream = Application.GetResourceStream(New Uri("pack://application:,,,/calbelia;component/_Offline.ico")).Stream
-            calbeliaNotifyIcon.Icon = New System.Drawing.Icon(iconStream)
+            Using iconStream As Stream = Application.GetResourceStream(New Uri("pack://application:,,,/calbelia;component/_Offline.ico")).Stream
+                calbeliaNotifyIcon.Icon = New System.Drawing.Icon(iconStream)
+            End Using
             calbeliaNotifyIcon.Text = "Calbelia (offline)"
             Me.ButtonMinimize.Visibility = Windows.Visibility.Visible
             connectedToServer = False
         End If
         calbeliaNotifyIcon.Visible = True
+        If previousIcon IsNot Nothing Then previousIcon.Dispose()
 
     End Sub
 

@@ -147,9 +147,6 @@ Public Class BlackBoardMessage
     Public Sub AddItem(ByVal itemToAdd As P2PJobItem)
         Try
             Repository.Add(itemToAdd)
-            ' This rewrites every saved job, not only the new one. Add events are raised after
-            ' the save.
-            If Not InitLoadInProgress Then SaveJobs()
             If TypeOf itemToAdd Is P2PJobItemFileDownload Then
                 ' Only download and block-request jobs get a JobRemoved handler, so only they
                 ' report removal through this class's events.
@@ -185,6 +182,9 @@ Public Class BlackBoardMessage
                     End If
                 End If
             End If
+            ' This rewrites every saved job, not only the new one. It comes after the handlers and
+            ' add events, so a failed save leaves the job working; the next save writes it.
+            If Not InitLoadInProgress Then SaveJobs()
         Catch ex As Exception
             Dim i As Exception = ex
             i = i
@@ -408,9 +408,8 @@ Public Class BlackBoardMessage
     End Function
 
     Public Function GetNumberOfJobOfType(ByVal typeToGet As Type) As Integer
-        Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload)))
-        ' This counts download jobs and subtracts one: three downloads give 2, none gives -1.
-        Return listo.Count - 1
+        Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet))
+        Return listo.Count
 
     End Function
 
@@ -492,8 +491,8 @@ Public Class BlackBoardMessage
     End Sub
     Public Sub UnlockUploadJobs(ByVal Owner As String)
         Try
-            ' Owner must match exactly, case included, while LockUploadJobs ignores case.
-            Dim ll As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From = Owner))
+            ' Owner is compared without case, as in LockUploadJobs.
+            Dim ll As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From.ToUpper = Owner.ToUpper))
             Dim thesteam As New List(Of P2PJobItemBlockRequest)
             For Each I As P2PJobItemBlockRequest In ll
                 I.Paused = False
@@ -525,9 +524,8 @@ Public Class BlackBoardMessage
                 Next
                 For Each Lo As String In listOfLockedOwners
                     If Not listOfNotLockedOwners.Contains(Lo) Then
-                        ' GetDownloadJob with EvenIfLocked returns the owner's first download
-                        ' in list order, whatever its ToRemove flag.
-                        GetDownloadJob(Lo, True).Locked = False
+                        ' The owner's first download in list order that is not to be removed.
+                        DirectCast(Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Lo AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove)), P2PJobItemFileDownload).Locked = False
                     End If
                 Next
             End If
@@ -556,7 +554,7 @@ Public Class BlackBoardMessage
                 Next
                 For Each Lo As String In listOfLockedOwners
                     If Not listOfNotLockedOwners.Contains(Lo.ToUpper) Then
-                        GetDownloadJob(Lo.ToUpper, True).Locked = False
+                        DirectCast(Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner.ToUpper = Lo AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove)), P2PJobItemFileDownload).Locked = False
                     End If
                 Next
                 ' This is raised whenever the list is not empty, even if nothing was unlocked.

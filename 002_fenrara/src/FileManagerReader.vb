@@ -37,15 +37,17 @@ Public Class FileManagerReader
                 _numberOfBytesOfLastBlock = _fileLength
                 _isFileSmallerThanAttachment = True
             Else
-                ' Example: 2500 bytes with 1000-byte blocks gives 1 + 2 = 3 blocks, and the last
-                ' holds 2500 - 2000 = 500 bytes.
-                _numberOfBlocks = 1 + _fileLength \ MaximumBlockSize
+                ' Example: 2500 bytes with 1000-byte blocks gives 3 blocks, and the last holds
+                ' 2500 - 2000 = 500 bytes; 3000 bytes give 3 blocks, the last a whole one.
+                _numberOfBlocks = (_fileLength + MaximumBlockSize - 1) \ MaximumBlockSize
                 _blockSize = MaximumBlockSize
                 _numberOfBytesOfLastBlock = _fileLength - (_numberOfBlocks - 1) * MaximumBlockSize
                 _isFileSmallerThanAttachment = False
             End If
 
         Catch ex As System.Exception
+            ' A file that can't be opened gives no reader: the caller learns it here.
+            Throw
         End Try
     End Sub
 
@@ -110,7 +112,9 @@ Public Class FileManagerReader
     Public Function GetBlockEndPosition(ByVal blockNumber As Long) As Long
         Try
             If blockNumber > _numberOfBlocks Then Return -1
-            ' The end offset is exclusive, e.g. block 2 of 1000-byte blocks ends at 2000.
+            ' The end offset is exclusive, e.g. block 2 of 1000-byte blocks ends at 2000; the last
+            ' block ends at the end of the file.
+            If blockNumber = _numberOfBlocks Then Return _fileLength
             Return _blockSize * (blockNumber - 1) + _blockSize
         Catch ex As System.Exception
             Return -1

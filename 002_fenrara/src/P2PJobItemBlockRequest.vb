@@ -135,7 +135,12 @@ Public Class P2PJobItemBlockRequest
     ''' </summary>
     Public Function SendBlock(ByRef smtpManager As SmtpClientSSL, ByVal smtpUser As String) As Boolean Implements IP2PJobItemBlockRequest.SendBlock
         If Not IsSharedWithSender(_FilePathName) OrElse Not IO.File.Exists(_FilePathName) Then Return False
-        Dim reader As FileManagerReader = GenerateFileReaderFromFile(_BlockSize, _FilePathName)
+        Dim reader As FileManagerReader
+        Try
+            reader = GenerateFileReaderFromFile(_BlockSize, _FilePathName)
+        Catch ex As Exception
+            Return False
+        End Try
         Try
             Dim data() As Byte = reader.GetBlockAndMD5(_RequestedBlock)
             If data Is Nothing Then Return False

@@ -20,12 +20,12 @@ Public Class P2PJobItemFileListReceived
     End Property
 
     Public Sub SaveFileList() Implements IP2PJobItemFileListReceived.SaveFileList
-        ' Errors are caught and dropped, so callers cannot tell whether saving worked.
+        ' A failed save reaches the caller, which then reports no updated list.
         Try
             If _ShareList Is Nothing Then Exit Sub
             FileListManager.SaveShareFileList(Me.From.ToUpper(), _ShareList, ListType.DownloadableItems)
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

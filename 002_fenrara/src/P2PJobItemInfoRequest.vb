@@ -33,7 +33,12 @@ Public Class P2PJobItemInfoRequest
     ''' </summary>
     Public Function SendInfo(ByRef smtpManager As SmtpClientSSL, ByVal smtpUser As String, ByVal attachmentSize As Long) As Integer Implements IP2PJobItemInfoRequest.SendInfo
         If Not IsSharedWithSender(_FilePathName) OrElse Not IO.File.Exists(_FilePathName) Then Return 0
-        Dim reader As FileManagerReader = GenerateFileReaderFromFile(attachmentSize, _FilePathName)
+        Dim reader As FileManagerReader
+        Try
+            reader = GenerateFileReaderFromFile(attachmentSize, _FilePathName)
+        Catch ex As Exception
+            Return 0
+        End Try
         Try
             Dim whole As Boolean = reader.IsFileSmallerThanAttachment
             Dim started As Date = Now

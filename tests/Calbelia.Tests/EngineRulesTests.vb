@@ -37,6 +37,7 @@ Public Class EngineRulesTests
         Assert.True(small.IsFileSmallerThanAttachment)
         Assert.Equal(1, small.NumberOfBlocks)
         small.FinalizeRead()
+        Assert.Throws(Of FileNotFoundException)(Function() New FileManagerReader(Path.Combine(Folder, "missing.bin"), 1000))
     End Sub
 
     Private Shared Function Block(ByVal number As Integer, ByVal data() As Byte) As P2PJobItemBlockReceived

@@ -74,6 +74,8 @@ Public Class LoginAndContactsTests
     Public Sub PauseStopsFetchingUntilResume()
         Alice.Start("alice")
         Bob.Start("bob")
+        ' Paused after its first POP check, which a pause does not interrupt.
+        Assert.True(Bob.WaitFor("IdleTrigger"))
         Bob.Call("PauseClient")
         Alice.Call("SendAuthorizationRequest", "bob@localhost")
         Assert.True(PeerHost.WaitUntil(Function() PeerHost.MessageCount("bob") = 1))
@@ -89,6 +91,7 @@ Public Class LoginAndContactsTests
         Bob.Start("bob")
         Bob.Call("BlockPeer", PeerHost.Id("alice"))
         Assert.Contains(PeerHost.Id("alice"), DirectCast(Bob.Get("BlockPeerList"), List(Of String)))
+        Assert.True(Bob.WaitFor("IdleTrigger"))
         Bob.Call("PauseClient")
         Alice.Call("SendAuthorizationRequest", "bob@localhost")
         Assert.True(PeerHost.WaitUntil(Function() PeerHost.MessageCount("bob") = 1))
