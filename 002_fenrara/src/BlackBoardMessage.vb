@@ -375,7 +375,7 @@ Public Class BlackBoardMessage
             Dim item As P2PJobItem
 
             If EvenIfLocked Then
-                item = Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner.ToUpper = Owner.ToUpper))
+                item = Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner.ToUpper = Owner.ToUpper AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove))
 
 
             Else
@@ -524,8 +524,9 @@ Public Class BlackBoardMessage
                 Next
                 For Each Lo As String In listOfLockedOwners
                     If Not listOfNotLockedOwners.Contains(Lo) Then
-                        ' The owner's first download in list order that is not to be removed.
-                        DirectCast(Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Lo AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove)), P2PJobItemFileDownload).Locked = False
+                        ' GetDownloadJob with EvenIfLocked returns the owner's first download
+                        ' in list order that is not to be removed.
+                        GetDownloadJob(Lo, True).Locked = False
                     End If
                 Next
             End If
@@ -554,7 +555,7 @@ Public Class BlackBoardMessage
                 Next
                 For Each Lo As String In listOfLockedOwners
                     If Not listOfNotLockedOwners.Contains(Lo.ToUpper) Then
-                        DirectCast(Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner.ToUpper = Lo AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove)), P2PJobItemFileDownload).Locked = False
+                        GetDownloadJob(Lo.ToUpper, True).Locked = False
                     End If
                 Next
                 ' This is raised whenever the list is not empty, even if nothing was unlocked.
