@@ -67,7 +67,7 @@ Module ModuleMain
             End If
 
             If CalbeliaClient.SMTPOnline = False Then
-                Return fenrara.CalbeliaAck.ErrorUnableToConnectToStmp
+                Return fenrara.CalbeliaAck.ErrorUnableToConnectToSmtp
             End If
 
             If (CalbeliaClient.POPOnline And CalbeliaClient.SMTPOnline) = True Then

@@ -51,12 +51,12 @@ Public Class BlackBoardMessage
     Public Sub LoadPendingJobsFromFile()
         Try
             InitLoadInProgress = True
-            For Each Directory As String In System.IO.Directory.GetFiles(Constants.PATHPENDINGJOBS, "*.*")
+            For Each jobFile As String In Directory.GetFiles(Constants.PATHPENDINGJOBS, "*.*")
                 Try
                     Dim item As Object = Nothing
 
                     ' this is a temporary solution waiting for new encoding format
-                    Dim reader As New StringReader(Decoder.ReadStringFromFile(Directory))
+                    Dim reader As New StringReader(Decoder.ReadStringFromFile(jobFile))
                     Dim out As New System.Xml.XmlDocument()
                     out.XmlResolver = Nothing
                     out.Load(reader)
@@ -81,33 +81,32 @@ Public Class BlackBoardMessage
                                         Dim name As String = prop.Name
                                         Dim value As String = Decoder.ConvertBase64ToString(prop.ChildNodes(0).InnerText)
                                         Dim type As String = Decoder.ConvertBase64ToString(prop.ChildNodes(1).InnerText)
-                                        Dim typeario As Object = Nothing
+                                        Dim typedValue As Object = Nothing
                                         ' Only String, DateTime, Boolean, Int64 and Int32 are
                                         ' converted. For any other type, Nothing is passed to
                                         ' the property setter.
                                         Select Case type
-                                            Case String.Empty.GetType.ToString
-                                                typeario = Activator.CreateInstance(GetType(String), New Char() {Nothing})
-                                                typeario = value
-                                            Case Date.Now.GetType.ToString
+                                            Case GetType(String).ToString
+                                                typedValue = value
+                                            Case GetType(Date).ToString
                                                 ' Convert.ChangeType is given no format provider, so
                                                 ' dates and numbers are parsed with the current
                                                 ' culture. A value written under another culture can
                                                 ' fail to parse, and the whole file is then deleted.
-                                                typeario = Convert.ChangeType(value, TypeCode.DateTime)
-                                            Case True.GetType.ToString
-                                                typeario = Convert.ChangeType(value, TypeCode.Boolean)
-                                            Case CType(0L, Long).GetType.ToString
-                                                typeario = Convert.ChangeType(value, TypeCode.Int64)
-                                            Case CType(0, Integer).GetType.ToString
-                                                typeario = Convert.ChangeType(value, TypeCode.Int32)
+                                                typedValue = Convert.ChangeType(value, TypeCode.DateTime)
+                                            Case GetType(Boolean).ToString
+                                                typedValue = Convert.ChangeType(value, TypeCode.Boolean)
+                                            Case GetType(Long).ToString
+                                                typedValue = Convert.ChangeType(value, TypeCode.Int64)
+                                            Case GetType(Integer).ToString
+                                                typedValue = Convert.ChangeType(value, TypeCode.Int32)
                                         End Select
 
                                         ' Writable properties are set by reflection. A
                                         ' read-only UID is restored through ForceUID, and
                                         ' other read-only names are ignored.
                                         If Not item.GetType.GetProperty(name) Is Nothing AndAlso item.GetType.GetProperty(name).CanWrite Then
-                                            item.GetType.GetProperty(name).SetValue(item, typeario, Nothing)
+                                            item.GetType.GetProperty(name).SetValue(item, typedValue, Nothing)
                                         ElseIf name = "UID" Then
                                             item.ForceUID(value)
                                         End If
@@ -127,16 +126,14 @@ Public Class BlackBoardMessage
                     ' Any failure while reading one file deletes that file for good and moves
                     ' on to the next, so one corrupt job never stops the rest of the load.
                     Try
-                        File.Delete(Directory)
+                        File.Delete(jobFile)
                     Catch
 
                     End Try
-                    Dim t As String = ex.Message
                 End Try
 
             Next
         Catch ex As Exception
-            Dim s As String = ex.Message
         Finally
             ' This is reset even when the folder itself cannot be listed, so later AddItem
             ' calls save again.
@@ -186,8 +183,6 @@ Public Class BlackBoardMessage
             ' add events, so a failed save leaves the job working; the next save writes it.
             If Not InitLoadInProgress Then SaveJobs()
         Catch ex As Exception
-            Dim i As Exception = ex
-            i = i
         End Try
     End Sub
 
@@ -244,8 +239,7 @@ Public Class BlackBoardMessage
     End Function
     Public Function GetAllItems(ByVal typeToGet As Type) As List(Of P2PJobItem)
         Try
-            Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet))
-            Return listo
+            Return Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet))
         Catch ex As Exception
             Return Nothing
         End Try
@@ -258,11 +252,9 @@ Public Class BlackBoardMessage
     Public Function GetAllItems(ByVal typeToGet As Type, ByVal PeerID As String) As List(Of P2PJobItem)
         Try
             If typeToGet Is GetType(P2PJobItemBlockRequest) Then
-                Dim llist As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet AndAlso DirectCast(j, P2PJobItemP2P).From.ToUpper = PeerID.ToUpper AndAlso Not DirectCast(j, P2PJobItemBlockRequest).ToRemove))
-                Return llist
+                Return Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet AndAlso DirectCast(j, P2PJobItemP2P).From.ToUpper = PeerID.ToUpper AndAlso Not DirectCast(j, P2PJobItemBlockRequest).ToRemove))
             Else
-                Dim lista As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet AndAlso DirectCast(j, P2PJobItemP2P).From.ToUpper = PeerID.ToUpper))
-                Return lista
+                Return Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet AndAlso DirectCast(j, P2PJobItemP2P).From.ToUpper = PeerID.ToUpper))
             End If
 
         Catch ex As Exception
@@ -348,7 +340,7 @@ Public Class BlackBoardMessage
         Try
             ' For example, two downloads from the peer with 5 and 3 blocks pending give 7. No
             ' downloads give -1, the same value as an error.
-            Dim total As Long = -1 ' Because there's at least one thati is the ListFile AC-38
+            Dim total As Long = -1
             For Each job As P2PJobItem In Repository
                 Dim I As P2PJobItemFileDownload = TryCast(job, P2PJobItemFileDownload)
                 If I IsNot Nothing AndAlso I.FileOwner = owner Then
@@ -363,8 +355,7 @@ Public Class BlackBoardMessage
 
     Public Function GetDownloadJob(ByVal Owner As String, ByVal FileNamePath As String) As P2PJobItemFileDownload
         Try
-            Dim item As P2PJobItemFileDownload = Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner.ToUpper = Owner.ToUpper AndAlso DirectCast(j, P2PJobItemFileDownload).FilePathName.ToUpper = FileNamePath.ToUpper))
-            Return item
+            Return Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner.ToUpper = Owner.ToUpper AndAlso DirectCast(j, P2PJobItemFileDownload).FilePathName.ToUpper = FileNamePath.ToUpper))
         Catch ex As Exception
             Return Nothing
         End Try
@@ -392,24 +383,21 @@ Public Class BlackBoardMessage
     ''' </summary>
     Public Function GetDownloadJob(ByVal FilePathName As String) As P2PJobItemFileDownload
         Try
-            Dim item As P2PJobItemFileDownload = Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FilePathName = FilePathName))
-            Return item
+            Return Repository.Find(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FilePathName = FilePathName))
         Catch ex As Exception
             Return Nothing
         End Try
     End Function
     Public Function GetListOfLockedDownloads(ByVal Owner As String) As List(Of P2PJobItem)
         Try
-            Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Owner AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove AndAlso DirectCast(j, P2PJobItemFileDownload).Locked))
-            Return listo
+            Return Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Owner AndAlso Not DirectCast(j, P2PJobItemFileDownload).ToRemove AndAlso DirectCast(j, P2PJobItemFileDownload).Locked))
         Catch ex As Exception
             Return Nothing
         End Try
     End Function
 
     Public Function GetNumberOfJobOfType(ByVal typeToGet As Type) As Integer
-        Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet))
-        Return listo.Count
+        Return Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is typeToGet)).Count
 
     End Function
 
@@ -421,8 +409,8 @@ Public Class BlackBoardMessage
     ''' </summary>
     Public Sub RemoveAllDownloads(ByVal Owner As String)
         Try
-            Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Owner))
-            For Each I As P2PJobItemFileDownload In listo
+            Dim downloads As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Owner))
+            For Each I As P2PJobItemFileDownload In downloads
                 I.ToRemove() = True
             Next
         Catch ex As Exception
@@ -432,8 +420,8 @@ Public Class BlackBoardMessage
         Try
             ' The word ABORTEVERYDOWNLOADSFORPEER, in any case, matches every file of the
             ' peer. The peer itself must match exactly, case included.
-            Dim listo As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From = Owner AndAlso (DirectCast(j, P2PJobItemBlockRequest).FilePathName = FileNamePath Or FileNamePath.ToUpper = "ABORTEVERYDOWNLOADSFORPEER".ToUpper)))
-            For Each I As P2PJobItemBlockRequest In listo
+            Dim requests As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From = Owner AndAlso (DirectCast(j, P2PJobItemBlockRequest).FilePathName = FileNamePath Or FileNamePath.ToUpper = "ABORTEVERYDOWNLOADSFORPEER".ToUpper)))
+            For Each I As P2PJobItemBlockRequest In requests
                 I.ToRemove() = True
             Next
         Catch ex As Exception
@@ -458,8 +446,8 @@ Public Class BlackBoardMessage
     Public Function GetListOfDownloadingJobs() As List(Of P2PJobItemFileDownload)
         Try
             Dim ListToreturn As New List(Of P2PJobItemFileDownload)
-            Dim ll As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload)))
-            For Each I As P2PJobItemFileDownload In ll
+            Dim downloads As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload)))
+            For Each I As P2PJobItemFileDownload In downloads
                 ListToreturn.Add(I)
             Next
             Return ListToreturn
@@ -470,8 +458,8 @@ Public Class BlackBoardMessage
     Public Function GetListOfDownloadingJobs(ByVal Owner As String) As List(Of P2PJobItemFileDownload)
         Try
             Dim ListToreturn As New List(Of P2PJobItemFileDownload)
-            Dim ll As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Owner))
-            For Each I As P2PJobItemFileDownload In ll
+            Dim downloads As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemFileDownload) AndAlso DirectCast(j, P2PJobItemFileDownload).FileOwner = Owner))
+            For Each I As P2PJobItemFileDownload In downloads
                 ListToreturn.Add(I)
             Next
             Return ListToreturn
@@ -481,9 +469,8 @@ Public Class BlackBoardMessage
     End Function
     Public Sub LockUploadJobs(ByVal Owner As String)
         Try
-            Dim ll As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From.ToUpper = Owner.ToUpper))
-            Dim thesteam As New List(Of P2PJobItemBlockRequest)
-            For Each I As P2PJobItemBlockRequest In ll
+            Dim requests As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From.ToUpper = Owner.ToUpper))
+            For Each I As P2PJobItemBlockRequest In requests
                 I.Paused = True
             Next
         Catch ex As Exception
@@ -492,9 +479,8 @@ Public Class BlackBoardMessage
     Public Sub UnlockUploadJobs(ByVal Owner As String)
         Try
             ' Owner is compared without case, as in LockUploadJobs.
-            Dim ll As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From.ToUpper = Owner.ToUpper))
-            Dim thesteam As New List(Of P2PJobItemBlockRequest)
-            For Each I As P2PJobItemBlockRequest In ll
+            Dim requests As List(Of P2PJobItem) = Repository.FindAll(Function(j As P2PJobItem) (j.GetType Is GetType(P2PJobItemBlockRequest) AndAlso DirectCast(j, P2PJobItemBlockRequest).From.ToUpper = Owner.ToUpper))
+            For Each I As P2PJobItemBlockRequest In requests
                 I.Paused = False
             Next
         Catch ex As Exception

@@ -4,7 +4,7 @@
 Public Enum CalbeliaAck
     Success = 0
     ErrorUnableToConnectToPop
-    ErrorUnableToConnectToStmp
+    ErrorUnableToConnectToSmtp
     ErrorUnableToStartCalbelia
     MAXATTACHMENTSIZE
 End Enum

@@ -57,10 +57,8 @@ Public Class FileManagerReader
             If BlockNumber > _numberOfBlocks Or BlockNumber = 0 Then Return Nothing
             ' The last block may be shorter than _blockSize, so it is read separately.
             If BlockNumber = _numberOfBlocks Then Return GetLastBlock()
-            Dim block(CInt(_blockSize - 1)) As Byte
             binaryReader.BaseStream.Seek(_blockSize * (BlockNumber - 1), SeekOrigin.Begin)
-            block = binaryReader.ReadBytes(CInt(_blockSize))
-            Return block
+            Return binaryReader.ReadBytes(CInt(_blockSize))
         Catch ex As System.Exception
             ' A read failure returns an empty array, unlike the Nothing for an out-of-range
             ' number.
@@ -70,12 +68,9 @@ Public Class FileManagerReader
 
     Public Function GetBlockAndMD5(ByVal Number As Long) As Byte()
         Try
-            Dim md5() As Byte
             Dim block() As Byte = GetBlock(Number)
-            md5 = CalculateMD5(block)
             ' The digest follows the data, so the receiver splits it off the end.
-            Dim blockAndMD5() As Byte = Decoder.ConcatenateTwoBytesArray(block, md5)
-            Return blockAndMD5
+            Return Decoder.ConcatenateTwoBytesArray(block, CalculateMD5(block))
         Catch ex As System.Exception
             Return Nothing
         End Try
@@ -83,19 +78,15 @@ Public Class FileManagerReader
     Public Function GetLastBlock() As Byte()
         Try
             binaryReader.BaseStream.Seek(_blockSize * (_numberOfBlocks - 1), SeekOrigin.Begin)
-            Dim block() As Byte = binaryReader.ReadBytes(CInt(NumberOfBytesOfLastBlock))
-            Return block
+            Return binaryReader.ReadBytes(CInt(NumberOfBytesOfLastBlock))
         Catch ex As System.Exception
             Return Nothing
         End Try
     End Function
     Public Function GetLastBlockAndMD5() As Byte()
         Try
-            Dim md5() As Byte
             Dim block() As Byte = GetLastBlock()
-            md5 = CalculateMD5(block)
-            Dim blockAndMD5() As Byte = Decoder.ConcatenateTwoBytesArray(block, md5)
-            Return blockAndMD5
+            Return Decoder.ConcatenateTwoBytesArray(block, CalculateMD5(block))
         Catch ex As System.Exception
             Return Nothing
         End Try

@@ -3,8 +3,8 @@ Public Class P2PJobItemFileListReceived
     Implements IP2PJobItemFileListReceived
 
     Private _ShareList As List(Of FileListItem)
-    Sub New(_From As String, Subject As String, Body As String)
-        MyBase.New(_From, Subject, Body)
+    Sub New(From As String, Subject As String, Body As String)
+        MyBase.New(From, Subject, Body)
         ' Starts empty, so saving without setting a list passes on an empty one.
         _ShareList = New List(Of FileListItem)
     End Sub

@@ -2,15 +2,15 @@ Public Class P2PJobItemFileListRequest
     Inherits P2PJobItemP2P
     Implements IP2PJobItemFileListRequest
 
-    Sub New(_From As String, Subject As String, Body As String)
-        MyBase.New(_From, Subject, Body)
+    Sub New(From As String, Subject As String, Body As String)
+        MyBase.New(From, Subject, Body)
     End Sub
 
     Public Sub SendFileList(ByRef smtpManager As SmtpClientSSL, smtpUser As String) Implements IP2PJobItemFileListRequest.SendFileList
-        Dim DownloadableItems As List(Of FileListItem)
+        Dim SharedItems As List(Of FileListItem)
         ' Looked up by the sender's address in upper case, so letter case in the address does not
         ' matter.
-        DownloadableItems = FileListManager.GetShareFileList(Me.From.ToUpper(), ListType.SharedItems)
+        SharedItems = FileListManager.GetShareFileList(Me.From.ToUpper(), ListType.SharedItems)
 
         Dim textWriter As IO.TextWriter
         textWriter = New IO.StringWriter()
@@ -19,14 +19,14 @@ Public Class P2PJobItemFileListRequest
         textWriter.WriteLine("   <Type>FILELISTRECEIVED</Type>" & vbCrLf)
         textWriter.WriteLine("   <ShareList>")
 
-        If DownloadableItems IsNot Nothing Then
+        If SharedItems IsNot Nothing Then
             Dim myWriter As IO.StringWriter
             Dim mySerializer As Xml.Serialization.XmlSerializer
             mySerializer = New Xml.Serialization.XmlSerializer(GetType(List(Of FileListItem)))
             myWriter = New System.IO.StringWriter()
             ' The text before the first line break, the XML declaration, is cut below so the list
             ' nests inside ShareList.
-            mySerializer.Serialize(myWriter, DownloadableItems)
+            mySerializer.Serialize(myWriter, SharedItems)
             'DO NOT INDENT
             textWriter.Write(myWriter.ToString().Remove(0, myWriter.ToString().IndexOf(myWriter.NewLine)))
         End If
@@ -37,7 +37,7 @@ Public Class P2PJobItemFileListRequest
         ' At most five sends, 500 ms apart; after the fifth failure nothing more happens.
         Do
             sendCount += 1
-            If smtpManager.SendMessageSSL(smtpUser, _from, CStr(textWriter.ToString()), False, False, "") Then Exit Do
+            If smtpManager.SendMessageSSL(smtpUser, _from, textWriter.ToString(), False, False, "") Then Exit Do
             If sendCount = 5 Then Exit Do
             Threading.Thread.Sleep(500)
         Loop
