@@ -156,8 +156,7 @@ Module ModuleMain
         encStream.FlushFinalBlock()
 
         ' Return data
-        Dim byteReturn() As Byte = memoryStream.ToArray()
-        Return byteReturn
+        Return memoryStream.ToArray()
 
     End Function
 
@@ -167,12 +166,12 @@ Module ModuleMain
 
             ' Convert the encrypted bytes to a string
             Dim Content() As Byte = CryptSring(message)
-            Dim Decrypted As String = ""
+            Dim Encrypted As String = ""
             For count As Integer = 0 To Content.Length - 1
-                Decrypted = Decrypted & Convert.ToChar(Content(count))
+                Encrypted = Encrypted & Convert.ToChar(Content(count))
             Next
 
-            Return Decrypted
+            Return Encrypted
 
         Catch ex As Exception
 
@@ -244,20 +243,19 @@ Module ModuleMain
         memoryStream.Write(messageByte, 0, messageByte.Length)
         ' Move the seek backto the beginning
         memoryStream.Seek(0, IO.SeekOrigin.Begin)
-        Dim encStream As New System.Security.Cryptography.CryptoStream(memoryStream, rjAlg.CreateDecryptor, System.Security.Cryptography.CryptoStreamMode.Read)
+        Dim decStream As New System.Security.Cryptography.CryptoStream(memoryStream, rjAlg.CreateDecryptor, System.Security.Cryptography.CryptoStreamMode.Read)
 
         ' This is where we do the decryption and write the data
-        Dim byze(1023) As Byte
-        encStream.Read(byze, 0, byze.Length)
+        Dim decryptedBytes(1023) As Byte
+        decStream.Read(decryptedBytes, 0, decryptedBytes.Length)
 
         ' Return data
         Dim Decrypted As String = ""
-        For count As Integer = 0 To byze.Length - 1
-            Decrypted = Decrypted & Convert.ToChar(byze(count))
+        For count As Integer = 0 To decryptedBytes.Length - 1
+            Decrypted = Decrypted & Convert.ToChar(decryptedBytes(count))
         Next
-        Dim byteReturn As String = Decrypted
 
-        Return byteReturn
+        Return Decrypted
 
     End Function
 

@@ -342,7 +342,6 @@ Public Class PeerItem
                 Me.UploadLabel = "Nothing to Upload"
             End If
         Catch ex As Exception
-            ex = ex
 
         End Try
     End Sub
@@ -383,7 +382,6 @@ Public Class PeerItem
 
 
         Catch ex As Exception
-            ex = ex
 
         End Try
 

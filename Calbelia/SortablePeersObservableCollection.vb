@@ -15,11 +15,10 @@ Public Class SortablePeersObservableCollection
         Try
             Dim sortableList As List(Of PeerItem) = New List(Of PeerItem)(Items)
             sortableList.Sort()
-            For Each job As PeerItem In sortableList
-                Move(IndexOf(job), sortableList.IndexOf(job))
+            For Each peer As PeerItem In sortableList
+                Move(IndexOf(peer), sortableList.IndexOf(peer))
             Next
         Catch ex As Exception
-            ex = ex
         End Try
     End Sub
 
@@ -29,14 +28,14 @@ Public Class SortablePeersObservableCollection
     ''' </summary>
     Public Function GetItem(ByVal peerId As String) As PeerItem
         Try
-            Dim j As PeerItem = Nothing
-            For Each i As PeerItem In Me
-                If i.PeerName.ToUpper() = peerId.ToUpper() Then
-                    j = i
+            Dim found As PeerItem = Nothing
+            For Each peer As PeerItem In Me
+                If peer.PeerName.ToUpper() = peerId.ToUpper() Then
+                    found = peer
                     Exit For
                 End If
             Next
-            Return j
+            Return found
         Catch
             Return Nothing
         End Try

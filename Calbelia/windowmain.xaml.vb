@@ -78,10 +78,8 @@ Public Class WindowMain
         Left = (0.9 * SystemParameters.PrimaryScreenWidth) - Me.Width
         Top = (SystemParameters.PrimaryScreenHeight - Me.Height) / 2
 
-        Dim hwnd As Long
-        Dim incollue = Process.GetCurrentProcess
-        hwnd = incollue.Id
-        If Not ModuleMain.SessionDebug AndAlso System.Diagnostics.Process.GetProcessesByName(incollue.ProcessName).Length > 1 Then
+        Dim currentProcess = Process.GetCurrentProcess
+        If Not ModuleMain.SessionDebug AndAlso System.Diagnostics.Process.GetProcessesByName(currentProcess.ProcessName).Length > 1 Then
             Application.Current.Shutdown()
         Else
             Call UpgradeUserSettings()
@@ -114,7 +112,7 @@ Public Class WindowMain
 
         AddHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardUploadJobAdded, AddressOf BlackBoardUploadJobAddedHandler
         AddHandler ModuleMain.CalbeliaClient.BlackBoardJobToDo.BlackBoardDownloadJobRemoved, AddressOf BlackBoardDownloadJobRemovedHandler
-        AddHandler ModuleMain.CalbeliaClient.AuthorizationRequest, AddressOf AuthorizationRequestAsync
+        AddHandler ModuleMain.CalbeliaClient.AuthorizationRequest, AddressOf AuthorizationRequestHandler
         CanvasToolbar.Visibility = Visibility.Visible
 
     End Sub
@@ -153,7 +151,7 @@ Public Class WindowMain
 
         Catch ex As Exception
             ModuleMain.URLDOWNLOADCOMPLETED = "http://www.updates.example"
-            ModuleMain.LastReleasedVersion = "RC1 (build 1605)"
+            ModuleMain.LastReleasedVersion = ActuallyInstalledVersion
         End Try
 
     End Sub
@@ -196,14 +194,14 @@ Public Class WindowMain
         If Not (ModuleMain.CalbeliaClient Is Nothing) Then
             If e.Data.GetDataPresent("Internet Message (rfc822/rfc1522)") Then
                 Dim bodyText As String
-                Dim obj As MemoryStream
+                Dim messageStream As MemoryStream
                 Dim sr As StreamReader
 
-                obj = e.Data.GetData("Internet Message (rfc822/rfc1522)")
-                sr = New StreamReader(obj)
+                messageStream = e.Data.GetData("Internet Message (rfc822/rfc1522)")
+                sr = New StreamReader(messageStream)
                 bodyText = sr.ReadToEnd()
                 If ModuleMain.CalbeliaClient.LoadFromEML(bodyText, True) Then
-                    MessageBox.Show("", "File dropped successfully. It will be processed as soon as possible.", MessageBoxButton.OK, CType(Me, Window))
+                    MessageBox.Show("", "File dropped successfully. It will be processed as soon as possible.", MessageBoxButton.OK, Me)
                 End If
 
             Else
@@ -215,13 +213,13 @@ Public Class WindowMain
                     If Not fileName Is Nothing AndAlso fileName.LastIndexOf(".") >= 0 AndAlso fileName.Substring(fileName.LastIndexOf(".")).ToUpper = ".EML" Then
                         If Not (ModuleMain.CalbeliaClient Is Nothing) Then
                             If ModuleMain.CalbeliaClient.LoadFromEML(fileName) Then
-                                MessageBox.Show("", "File dropped successfully. It will be processed as soon as possible.", MessageBoxButton.OK, CType(Me, Window))
+                                MessageBox.Show("", "File dropped successfully. It will be processed as soon as possible.", MessageBoxButton.OK, Me)
                             End If
                         Else
-                            MessageBox.Show("", "The file is valid, but you have to login before drop it.", MessageBoxButton.OK, CType(Me, Window))
+                            MessageBox.Show("", "The file is valid, but you have to login before drop it.", MessageBoxButton.OK, Me)
                         End If
                     Else
-                        MessageBox.Show("", "The file you are trying to drop is not a valid .eml file.", MessageBoxButton.OK, CType(Me, Window))
+                        MessageBox.Show("", "The file you are trying to drop is not a valid .eml file.", MessageBoxButton.OK, Me)
                     End If
 
                 End If
@@ -250,8 +248,8 @@ Public Class WindowMain
                 ButtonLogin.Focus()
             End If
 
-            If LastReleasedVersion <> "RC1 (build 1605)" Then
-                If MessageBox.Show("UPDATE", "There is a new version availlable. Update now?", MessageBoxButton.YesNo, CType(Me, Window)) = MessageBoxResult.Yes Then
+            If LastReleasedVersion <> ActuallyInstalledVersion Then
+                If MessageBox.Show("UPDATE", "There is a new version availlable. Update now?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
                     Me.Visibility = Windows.Visibility.Hidden
                     Dim updatedialog As New WindowUpdate(FileListUpdate, UpdatePath)
                     updatedialog.ShowDialog()
@@ -283,7 +281,7 @@ Public Class WindowMain
                 LabelInfoMail.Content = "Number of messages in mailbox n.a."
                 LabelInfoDlSpeed.Content = "Last message downloaded speed n.a."
                 LabelInfoUlSpeed.Content = "Last message uploaded speed n.a."
-                LabelInfo.Content = My.Application.Info.Description + " RC1 (build 1605)"
+                LabelInfo.Content = My.Application.Info.Description + " " + ActuallyInstalledVersion
 
                 LedInfo.Add(LedLogin)
                 LedInfo.Add(LedList)
@@ -292,7 +290,7 @@ Public Class WindowMain
             End If
 
         Catch ex As Exception
-            MessageBox.Show("", ex.Message, MessageBoxButton.OK, CType(Me, Window))
+            MessageBox.Show("", ex.Message, MessageBoxButton.OK, Me)
         End Try
 
     End Sub
@@ -335,10 +333,10 @@ Public Class WindowMain
 
     Private Sub PasswordBoxPassword_PasswordChanged(sender As Object, e As System.Windows.RoutedEventArgs) Handles PasswordBoxPassword.PasswordChanged
         If PasswordBoxPassword.Password <> String.Empty Then
-            wmP.Visibility = Windows.Visibility.Hidden
+            TextBlockPasswordWatermark.Visibility = Windows.Visibility.Hidden
 
         Else
-            wmP.Visibility = Windows.Visibility.Visible
+            TextBlockPasswordWatermark.Visibility = Windows.Visibility.Visible
         End If
     End Sub
     Private Sub ButtonPlay_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles ButtonPlay.Click
@@ -388,9 +386,9 @@ Public Class WindowMain
 
     Private Sub ButtonAddPeer_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles ButtonAddPeer.Click
 
-        Dim datawnd As String = AddNewContactBox.Show
-        If datawnd <> String.Empty Then
-            CalbeliaClient.SendAuthorizationRequest(datawnd)
+        Dim contactAddress As String = AddNewContactBox.Show
+        If contactAddress <> String.Empty Then
+            CalbeliaClient.SendAuthorizationRequest(contactAddress)
         End If
     End Sub
 
@@ -582,7 +580,6 @@ Public Class WindowMain
                 peerToModify.RefreshDownloadPercentage()
             End If
         Catch ex As Exception
-            ex = ex
 
         End Try
 
@@ -669,43 +666,43 @@ Public Class WindowMain
 
             For Each peer In CalbeliaClient.AuthPeerList
                 If peer <> String.Empty Then
-                    Dim myPeerDlg As PeerItem = New PeerItem(peer)
-                    myPeerDlg.PercentageCompleted = 0
+                    Dim newPeer As PeerItem = New PeerItem(peer)
+                    newPeer.PercentageCompleted = 0
 
                     If CalbeliaClient.BlackBoardJobToDo.GetFileNameOfDownloadInProgress(peer) = String.Empty Then
-                        myPeerDlg.Status = PeerItem.PeerState.AUTHORIZED
+                        newPeer.Status = PeerItem.PeerState.AUTHORIZED
                     Else
-                        myPeerDlg.Status = PeerItem.PeerState.DOWNLOADING
+                        newPeer.Status = PeerItem.PeerState.DOWNLOADING
                     End If
 
-                    PeerList.Add(myPeerDlg)
-                    Call CheckPeerState(myPeerDlg)
+                    PeerList.Add(newPeer)
+                    Call CheckPeerState(newPeer)
                     DoEvents()
                 End If
             Next
 
             For Each peer In CalbeliaClient.WaitPeerList
                 If peer <> String.Empty Then
-                    Dim myPeerDlg As PeerItem = New PeerItem(peer)
-                    myPeerDlg.PercentageCompleted = 0
+                    Dim newPeer As PeerItem = New PeerItem(peer)
+                    newPeer.PercentageCompleted = 0
 
-                    myPeerDlg.Status = PeerItem.PeerState.WAITINGAUTH
+                    newPeer.Status = PeerItem.PeerState.WAITINGAUTH
 
-                    PeerList.Add(myPeerDlg)
-                    Call CheckPeerState(myPeerDlg)
+                    PeerList.Add(newPeer)
+                    Call CheckPeerState(newPeer)
                     DoEvents()
                 End If
             Next
 
             For Each peer In CalbeliaClient.BlockPeerList
                 If peer <> String.Empty Then
-                    Dim myPeerDlg As PeerItem = New PeerItem(peer)
-                    myPeerDlg.PercentageCompleted = 0
+                    Dim newPeer As PeerItem = New PeerItem(peer)
+                    newPeer.PercentageCompleted = 0
 
-                    myPeerDlg.Status = PeerItem.PeerState.BLOCKED
+                    newPeer.Status = PeerItem.PeerState.BLOCKED
 
-                    PeerList.Add(myPeerDlg)
-                    Call CheckPeerState(myPeerDlg)
+                    PeerList.Add(newPeer)
+                    Call CheckPeerState(newPeer)
                     DoEvents()
                 End If
             Next
@@ -728,24 +725,24 @@ Public Class WindowMain
     End Sub
 
     Private Sub PeerAdded(PeerName As String, Status As PeerItem.PeerState)
-        Dim myPeerDlg As PeerItem = New PeerItem(PeerName)
-        myPeerDlg.PercentageCompleted = 0
+        Dim newPeer As PeerItem = New PeerItem(PeerName)
+        newPeer.PercentageCompleted = 0
 
         Select Case Status
             Case PeerItem.PeerState.AUTHORIZED, PeerItem.PeerState.DOWNLOADING
                 If CalbeliaClient.BlackBoardJobToDo.GetFileNameOfDownloadInProgress(PeerName) = String.Empty Then
-                    myPeerDlg.Status = PeerItem.PeerState.AUTHORIZED
+                    newPeer.Status = PeerItem.PeerState.AUTHORIZED
                 Else
-                    myPeerDlg.Status = PeerItem.PeerState.DOWNLOADING
+                    newPeer.Status = PeerItem.PeerState.DOWNLOADING
                 End If
             Case PeerItem.PeerState.BLOCKED
-                myPeerDlg.Status = PeerItem.PeerState.BLOCKED
+                newPeer.Status = PeerItem.PeerState.BLOCKED
             Case PeerItem.PeerState.WAITINGAUTH
-                myPeerDlg.Status = PeerItem.PeerState.WAITINGAUTH
+                newPeer.Status = PeerItem.PeerState.WAITINGAUTH
 
         End Select
 
-        PeerList.Add(myPeerDlg)
+        PeerList.Add(newPeer)
         DoEvents()
         PeerList.Sort()
 
@@ -779,7 +776,6 @@ Public Class WindowMain
             PeerList.Sort()
 
         Catch ex As Exception
-            ex = ex
 
         End Try
     End Sub
@@ -809,20 +805,20 @@ Public Class WindowMain
         Dim tw As XmlTextWriter
 
         Try
-            Dim myname As String = "user.config"
+            Dim configFileName As String = "user.config"
             Dim configFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Calbelia"
             Directory.CreateDirectory(configFolder)
 
-            If Not File.Exists(configFolder + "\" + myname) Then
-                tw = New XmlTextWriter(configFolder + "\" + myname, Nothing)
+            If Not File.Exists(configFolder + "\" + configFileName) Then
+                tw = New XmlTextWriter(configFolder + "\" + configFileName, Nothing)
 
                 tw.WriteStartElement("Settings")
 
-                For Each sb As Configuration.SettingsProperty In My.Settings.Properties
-                    If sb.Name.ToUpper = "PASSWORD" Or sb.Name.ToUpper = "DIFFPASSWORD" Then
-                        tw.WriteElementString(sb.Name, ConvertStringToBase64(CryptSring(CType(My.Settings.Item(sb.Name), String), True)))
+                For Each setting As Configuration.SettingsProperty In My.Settings.Properties
+                    If setting.Name.ToUpper = "PASSWORD" Or setting.Name.ToUpper = "DIFFPASSWORD" Then
+                        tw.WriteElementString(setting.Name, ConvertStringToBase64(CryptSring(CType(My.Settings.Item(setting.Name), String), True)))
                     Else
-                        tw.WriteElementString(sb.Name, CType(My.Settings.Item(sb.Name), String))
+                        tw.WriteElementString(setting.Name, CType(My.Settings.Item(setting.Name), String))
                     End If
                 Next
                 tw.WriteEndElement()
@@ -968,7 +964,7 @@ Public Class WindowMain
 
             End If
         Catch ex As Exception
-            MessageBox.Show("", ex.Message, MessageBoxButton.OK, CType(Me, Window))
+            MessageBox.Show("", ex.Message, MessageBoxButton.OK, Me)
         End Try
 
 
@@ -986,7 +982,6 @@ Public Class WindowMain
 
     Private Sub TryConnection()
         Dim ErrNumber As Integer
-        Dim peerToPeerSessionAlreadyRequested As Boolean = False
         myWait = New Wait()
 
         myWait.SetValue(Window.LeftProperty, CType(110, Double))
@@ -1105,14 +1100,11 @@ Public Class WindowMain
         If Me.Visibility = Windows.Visibility.Hidden Then
             Select Case e.Button
                 Case System.Windows.Forms.MouseButtons.Right
-                    Dim DownladPercentage As Double = 0
+                    Dim DownloadPercentageSum As Double = 0
                     Dim numberOfDownloadingJobs As Integer = 0
 
-                    Dim UploadRemaining As Integer = 0
-                    Dim UploadAlreadyDone As Integer = 0
-
-                    Dim DoneUploadJob As Integer = 0
-                    Dim TotalUploadJob As Integer = 0
+                    Dim TotUpload As Integer = 0
+                    Dim RemainingJobs As Integer = 0
 
                     Dim AverageDownloadPercentage As Double = 0
                     Dim StringAverageDownloadPercentage As String = String.Empty
@@ -1129,28 +1121,28 @@ Public Class WindowMain
 
                     If Not (ModuleMain.CalbeliaClient Is Nothing) Then
                         For Each peer In PeerList
-                            Dim listoffJobs As List(Of P2PJobItemFileDownload) = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetListOfDownloadingJobs()
-                            For Each jobdl In listoffJobs
-                                If jobdl.ToRemove = False Then
-                                    DownladPercentage = DownladPercentage + jobdl.PercentageCompleted
+                            Dim downloadingJobs As List(Of P2PJobItemFileDownload) = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetListOfDownloadingJobs()
+                            For Each downloadJob In downloadingJobs
+                                If downloadJob.ToRemove = False Then
+                                    DownloadPercentageSum = DownloadPercentageSum + downloadJob.PercentageCompleted
                                     numberOfDownloadingJobs = numberOfDownloadingJobs + 1
                                 End If
 
                             Next
                             If ModuleMain.CalbeliaClient.BlackBoardJobToDo.CounterOfUploadJobDone.ContainsKey(peer.PeerName.ToUpper) Then
-                                DoneUploadJob = DoneUploadJob + ModuleMain.CalbeliaClient.BlackBoardJobToDo.CounterOfUploadJobDone.Item(peer.PeerName.ToUpper)
+                                TotUpload = TotUpload + ModuleMain.CalbeliaClient.BlackBoardJobToDo.CounterOfUploadJobDone.Item(peer.PeerName.ToUpper)
                             End If
-                            TotalUploadJob = TotalUploadJob + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemBlockRequest), peer.PeerName.ToUpper).Count
-                            TotalUploadJob = TotalUploadJob + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemInfoRequest), peer.PeerName.ToUpper).Count
-                            TotalUploadJob = TotalUploadJob + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemAuthRequest), peer.PeerName.ToUpper).Count
-                            TotalUploadJob = TotalUploadJob + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemFileListRequest), peer.PeerName.ToUpper).Count
+                            RemainingJobs = RemainingJobs + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemBlockRequest), peer.PeerName.ToUpper).Count
+                            RemainingJobs = RemainingJobs + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemInfoRequest), peer.PeerName.ToUpper).Count
+                            RemainingJobs = RemainingJobs + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemAuthRequest), peer.PeerName.ToUpper).Count
+                            RemainingJobs = RemainingJobs + ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemFileListRequest), peer.PeerName.ToUpper).Count
                         Next
 
                     End If
 
-                    If DoneUploadJob > 0 Then
-                        AverageUploadPercentage = 100 * ((DoneUploadJob) - (TotalUploadJob)) / (DoneUploadJob)
-                        StringAverageUploadPercentage = (DoneUploadJob - TotalUploadJob).ToString() + "/" + DoneUploadJob.ToString()
+                    If TotUpload > 0 Then
+                        AverageUploadPercentage = 100 * ((TotUpload) - (RemainingJobs)) / (TotUpload)
+                        StringAverageUploadPercentage = (TotUpload - RemainingJobs).ToString() + "/" + TotUpload.ToString()
                     Else
                         AverageUploadPercentage = 0
                         StringAverageUploadPercentage = "Nothing to upload"
@@ -1158,7 +1150,7 @@ Public Class WindowMain
 
 
                     If numberOfDownloadingJobs > 0 Then
-                        AverageDownloadPercentage = DownladPercentage / numberOfDownloadingJobs
+                        AverageDownloadPercentage = DownloadPercentageSum / numberOfDownloadingJobs
                         StringAverageDownloadPercentage = AverageDownloadPercentage.ToString("N") + " %"
 
                     Else
@@ -1168,12 +1160,12 @@ Public Class WindowMain
                     End If
 
                     myNotify = New WindowNotify(ConnectedUser, AverageUploadPercentage, StringAverageUploadPercentage, AverageDownloadPercentage, StringAverageDownloadPercentage)
-                    Dim ml As Integer = System.Windows.Forms.Control.MousePosition.X
+                    Dim mouseX As Integer = System.Windows.Forms.Control.MousePosition.X
 
-                    If SystemParameters.PrimaryScreenWidth - ml > myNotify.Width Then
-                        myNotify.Left = ml
+                    If SystemParameters.PrimaryScreenWidth - mouseX > myNotify.Width Then
+                        myNotify.Left = mouseX
                     Else
-                        myNotify.Left = ml - myNotify.Width
+                        myNotify.Left = mouseX - myNotify.Width
 
                     End If
                     myNotify.Top = SystemParameters.WorkArea.Height - System.Windows.Forms.SystemInformation.CaptionButtonSize.Height - myNotify.Height / 2 - 10
@@ -1253,7 +1245,7 @@ Public Class WindowMain
 
     End Sub
 
-    Private Sub AuthorizationRequestAsync(PeerName As String)
+    Private Sub AuthorizationRequestHandler(PeerName As String)
 
         Application.Current.Dispatcher.Invoke(
             New HandleAuthorizationConfirmDelegate(AddressOf AuthorizationRequest),
