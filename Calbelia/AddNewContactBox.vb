@@ -6,9 +6,7 @@ Public Class AddNewContactBox
         Dim AddNewContactWindow As New WindowAddClient
         AddNewContactWindow.Owner = Application.Current.Windows(0)
 
-        Dim Mresult As Object = AddNewContactWindow.ShowDialog
-
-        Return Mresult
+        Return AddNewContactWindow.ShowDialog
 
     End Function
 

@@ -58,7 +58,7 @@ Public Class CalbeliaSettings
     Public Shared Function Save() As Boolean
         Try
             Dim FileName As String = "user.config"
-            Dim FolderName As String = CStr(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)) + "\Calbelia"
+            Dim FolderName As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + "\Calbelia"
             IO.Directory.CreateDirectory(FolderName)
             Dim file As XmlTextWriter
             file = New XmlTextWriter(FolderName & "\" & FileName & ".temp", Nothing)
@@ -103,7 +103,7 @@ Public Class CalbeliaSettings
         Try
 
             Dim FileName As String = "user.config"
-            Dim FolderName As String = CStr(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)) + "\Calbelia"
+            Dim FolderName As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + "\Calbelia"
 
             If IO.File.Exists(FolderName & "\" & FileName) Then
 

@@ -25,8 +25,7 @@ Public Class LedItem
     ''' </summary>
     Public Property State() As Integer
         Get
-            Dim StateValue As Integer = CType(GetValue(LedItem.StateProperty), Integer)
-            Return StateValue
+            Return CType(GetValue(LedItem.StateProperty), Integer)
         End Get
         Set(ByVal value As Integer)
             SetValue(LedItem.StateProperty, value)
@@ -46,8 +45,7 @@ Public Class LedItem
     ''' </summary>
     Public Property ToolTip() As String
         Get
-            Dim ToolTipValue As String = CType(GetValue(LedItem.ToolTipProperty), String)
-            Return ToolTipValue
+            Return CType(GetValue(LedItem.ToolTipProperty), String)
         End Get
         Set(ByVal value As String)
             SetValue(LedItem.ToolTipProperty, value)

@@ -5,9 +5,7 @@ Public Class MessageBox
 
         Dim Message As New WindowMessageBox(MessageHeader, MessageText, button, CType(owner, Window))
 
-        Dim Mresult As MessageBoxResult = Message.ShowDialog
-
-        Return Mresult
+        Return Message.ShowDialog
 
     End Function
 
@@ -16,9 +14,7 @@ Public Class MessageBox
         Dim Message As New WindowMessageBox(MessageHeader, MessageText, button)
         Message.Owner = Application.Current.Windows(0)
 
-        Dim Mresult As MessageBoxResult = Message.ShowDialog
-
-        Return Mresult
+        Return Message.ShowDialog
 
     End Function
 

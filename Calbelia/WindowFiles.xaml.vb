@@ -77,9 +77,9 @@ Public Class WindowFiles
     Private Sub InitializeUploadingJobs()
 
         'gestione lista Upload
-        For Each FoundJobs As P2PJobItemBlockRequest In ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemBlockRequest), Me.PeerID)
+        For Each foundJob As P2PJobItemBlockRequest In ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetAllItems(GetType(P2PJobItemBlockRequest), Me.PeerID)
 
-            UploadingJobs.Add(FoundJobs)
+            UploadingJobs.Add(foundJob)
         Next
 
         If UploadingJobs.Count = 0 Then
@@ -93,15 +93,14 @@ Public Class WindowFiles
     Private Sub InitializeDownloadingJobs()
 
         'Gestione nuova lista Download
-        Dim IdOfFileDownloading As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(_peerID)
+        Dim IdOfFileDownloading As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(PeerID)
         ' IsDownloadingFromPeer returns an empty string when nothing is in progress. The
         ' active job is added first, then the locked ones, and DownloadVariousCheck sorts the
         ' result anyway.
         If IdOfFileDownloading <> String.Empty Then
-            Dim newItem As P2PJobItemFileDownload = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetDownloadJob(PeerID, IdOfFileDownloading)
-            DownloadingJobs.Add(newItem)
+            DownloadingJobs.Add(ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetDownloadJob(PeerID, IdOfFileDownloading))
         End If
-        For Each jobItem As P2PJobItem In ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetListOfLockedDownloads(_peerID)
+        For Each jobItem As P2PJobItem In ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetListOfLockedDownloads(PeerID)
             DownloadingJobs.Add(DirectCast(jobItem, P2PJobItemFileDownload))
         Next
         DownloadVariousCheck()
@@ -202,7 +201,7 @@ Public Class WindowFiles
         ' The prompt appears only when files are selected and the start button was never used.
         ' DownloadSelectedItems clears the flag.
         If downloadOfSelectedItemsYetToStart = True AndAlso DownloadFileBrowser.mFileExplorer.SelectedFileList.Count > 0 Then
-            If MessageBox.Show("", "The selected download are not started." & Chr(13) & Chr(10) & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.No Then
+            If MessageBox.Show("", "The selected download are not started." & vbCrLf & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.No Then
                 e.Cancel = True
                 Return
             End If
@@ -246,7 +245,7 @@ Public Class WindowFiles
 
         RefreshUI()
 
-        ModuleMain.CalbeliaClient.RefreshFileListAsync(_peerID, False)
+        ModuleMain.CalbeliaClient.RefreshFileListAsync(PeerID, False)
 
         ' This requires the first window in Application.Current.Windows to be a WindowMain, or
         ' the cast throws.
@@ -296,7 +295,7 @@ Public Class WindowFiles
 
 
     Private Sub RefreshUI()
-        Dim fileDowlaoding As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(_peerID)
+        Dim fileDowlaoding As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(PeerID)
         If fileDowlaoding = String.Empty Then
             LabelDownload.Content = "File in download (nothing)"
             ExpanderDownload.Header = "Download queue (no items in download)"
@@ -386,7 +385,7 @@ Public Class WindowFiles
 
     Private Sub UploadFileBrowser_RemoveEntireFolder(ByVal FolderName As String) Handles UploadFileBrowser.RemoveEntireFolder
         If MessageBox.Show("Remove shares", "Do you really want to remove ALL shares from the selected folder (" & FolderName & ")?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
-            FileListManager.RemoveAllShareInFolder(_peerID, FolderName, ListType.SharedItems)
+            FileListManager.RemoveAllShareInFolder(PeerID, FolderName, ListType.SharedItems)
         End If
         ' The share list is reloaded whether or not the user confirmed.
         UploadFileBrowser.ReloadShareList()
@@ -408,8 +407,8 @@ Public Class WindowFiles
 
             ' New files are merged into the existing share list for this peer. A missing list
             ' is treated as empty.
-            Dim totalfile As List(Of FileListItem) = FileListManager.GetShareFileList(PeerID, ListType.SharedItems)
-            If totalfile Is Nothing Then totalfile = New List(Of FileListItem)
+            Dim shareList As List(Of FileListItem) = FileListManager.GetShareFileList(PeerID, ListType.SharedItems)
+            If shareList Is Nothing Then shareList = New List(Of FileListItem)
             For Each fileShared As String In shareFileList
                 Dim NewFileItem As FileListItem
                 NewFileItem.FileNameAndPath = fileShared
@@ -417,9 +416,9 @@ Public Class WindowFiles
                 ' gives "b.txt".
                 NewFileItem.FileName = fileShared.Substring((fileShared.LastIndexOf("\") + 1))
                 NewFileItem.FileSize = New IO.FileInfo(fileShared).Length
-                FileListManager.AddShareToFileList(PeerID, NewFileItem, totalfile)
+                FileListManager.AddShareToFileList(PeerID, NewFileItem, shareList)
             Next
-            FileListManager.SaveShareFileList(PeerID, totalfile, ListType.SharedItems)
+            FileListManager.SaveShareFileList(PeerID, shareList, ListType.SharedItems)
 
             UploadFileBrowser.ReloadShareList()
         End If
@@ -504,18 +503,18 @@ Public Class WindowFiles
         ' More than 100 selected files are refused outright. From 11 to 100 the user must
         ' confirm, and 10 or fewer are queued without asking.
         If DownloadFileBrowser.mFileExplorer.SelectedFileList.Count > 100 Then
-            MessageBox.Show("", "You're trying to download too many files!" & Chr(13) & Chr(10) & "Can not add more than 100 items to the download queue.", MessageBoxButton.OK, Me)
+            MessageBox.Show("", "You're trying to download too many files!" & vbCrLf & "Can not add more than 100 items to the download queue.", MessageBoxButton.OK, Me)
             Exit Sub
-        ElseIf DownloadFileBrowser.mFileExplorer.SelectedFileList.Count > 10 AndAlso MessageBox.Show("", "You're adding " & DownloadFileBrowser.mFileExplorer.SelectedFileList.Count.ToString & " files to the download queue." & Chr(13) & Chr(10) & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.No Then
+        ElseIf DownloadFileBrowser.mFileExplorer.SelectedFileList.Count > 10 AndAlso MessageBox.Show("", "You're adding " & DownloadFileBrowser.mFileExplorer.SelectedFileList.Count.ToString & " files to the download queue." & vbCrLf & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.No Then
             Exit Sub
         End If
         downloadOfSelectedItemsYetToStart = False
         For Each FileItem As FileListItem In DownloadFileBrowser.mFileExplorer.SelectedFileList
-            ModuleMain.CalbeliaClient.StartFileDownload(_peerID, FileItem.FileNameAndPath, True)
+            ModuleMain.CalbeliaClient.StartFileDownload(PeerID, FileItem.FileNameAndPath, True)
         Next
         ' Only the first selected file's job is hooked for progress updates.
         UnhookDownloadingJob()
-        downloadingJob = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetDownloadJob(_peerID, DownloadFileBrowser.mFileExplorer.SelectedFileList(0).FileNameAndPath)
+        downloadingJob = ModuleMain.CalbeliaClient.BlackBoardJobToDo.GetDownloadJob(PeerID, DownloadFileBrowser.mFileExplorer.SelectedFileList(0).FileNameAndPath)
         If downloadingJob IsNot Nothing Then AddHandler downloadingJob.DownloadProgress, AddressOf DownloadProgressChangedHandler
 
         RefreshUI()
@@ -524,12 +523,12 @@ Public Class WindowFiles
     End Sub
 
     Private Sub ButtonStartThisDownload_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim IdOfFileDownloading As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(_peerID)
-        If MessageBox.Show("Start download", "Start new download?" & Chr(13) & Chr(10) & "The current download will be keep in queue and could be resumed later." & Chr(13) & Chr(10) & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
-            ModuleMain.CalbeliaClient.StopFileDownload(_peerID, IdOfFileDownloading)
+        Dim IdOfFileDownloading As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(PeerID)
+        If MessageBox.Show("Start download", "Start new download?" & vbCrLf & "The current download will be keep in queue and could be resumed later." & vbCrLf & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
+            ModuleMain.CalbeliaClient.StopFileDownload(PeerID, IdOfFileDownloading)
             ' The row's CommandParameter must carry the file identifier passed to
             ' UnlockFileDownload. The current download is stopped first and stays queued.
-            ModuleMain.CalbeliaClient.UnlockFileDownload(_peerID, DirectCast(sender, Button).CommandParameter.ToString)
+            ModuleMain.CalbeliaClient.UnlockFileDownload(PeerID, DirectCast(sender, Button).CommandParameter.ToString)
             DownloadingJobs.Sort()
         End If
     End Sub
@@ -537,9 +536,9 @@ Public Class WindowFiles
     Private Sub ButtonAbortThisDownload_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         ' This aborts the peer's current download as reported by IsDownloadingFromPeer,
         ' whichever row the button belongs to.
-        Dim IdOfFileDownloading As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(_peerID)
-        If MessageBox.Show("Abort download", "Abort current download?" & Chr(13) & Chr(10) & "The file in download will be deleted from disk." & Chr(13) & Chr(10) & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
-            ModuleMain.CalbeliaClient.AbortFileDownload(_peerID, IdOfFileDownloading)
+        Dim IdOfFileDownloading As String = ModuleMain.CalbeliaClient.IsDownloadingFromPeer(PeerID)
+        If MessageBox.Show("Abort download", "Abort current download?" & vbCrLf & "The file in download will be deleted from disk." & vbCrLf & "Are you sure?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
+            ModuleMain.CalbeliaClient.AbortFileDownload(PeerID, IdOfFileDownloading)
             RefreshUI()
         End If
     End Sub
@@ -557,18 +556,18 @@ Public Class WindowFiles
     End Sub
 
     Private Sub ButtonResendRequest_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonResendRequest.Click
-        ModuleMain.CalbeliaClient.ResendPendingRequestBlock(_peerID)
+        ModuleMain.CalbeliaClient.ResendPendingRequestBlock(PeerID)
     End Sub
 
     Private Sub ButtonRemoveAllDownload_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonRemoveAllDownload.Click
         If MessageBox.Show("", "Do you really want to delete ALL downloads in queue?", MessageBoxButton.YesNo, Me) = MessageBoxResult.Yes Then
-            ModuleMain.CalbeliaClient.AbortAllDownloads(_peerID)
+            ModuleMain.CalbeliaClient.AbortAllDownloads(PeerID)
             RefreshUI()
         End If
     End Sub
 
     Private Sub ButtonRequestFileList_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonRequestFileList.Click
-        ModuleMain.CalbeliaClient.RefreshFileListAsync(_peerID, True)
+        ModuleMain.CalbeliaClient.RefreshFileListAsync(PeerID, True)
     End Sub
 
 #Region "Gestione Delegate"

@@ -151,26 +151,26 @@ Partial Public Class WindowSetup
     End Sub
 
     Private Sub ButtonWizardSMTP_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonWizardSMTP.Click
-        Dim email As String = ExtractDomain(CalbeliaSettings.UserName).ToLower
-        Dim pop3UserName As String = TryLoadValueFromRegistry("POP3 User Name", email)
+        Dim mailDomain As String = ExtractDomain(CalbeliaSettings.UserName).ToLower
+        Dim pop3UserName As String = TryLoadValueFromRegistry("POP3 User Name", mailDomain)
         ' The registry branch runs only when an Internet Account Manager account matches the
         ' domain and the user answers Yes; answering No also falls through to the online list.
         If pop3UserName IsNot Nothing AndAlso MessageBox.Show("", "SMTP settings founded on windows registry. Try to use them?", Windows.MessageBoxButton.YesNo, Me) = Windows.MessageBoxResult.Yes Then
-            TextBoxSMTPServer.Text = CString(TryLoadValueFromRegistry("SMTP Server", email))
-            TextBoxSMTPPort.Text = CVal(TryLoadValueFromRegistry("SMTP Port", email))
-            If CVal(TryLoadValueFromRegistry("SMTP Secure Connection", email)) = 1 Then
+            TextBoxSMTPServer.Text = CString(TryLoadValueFromRegistry("SMTP Server", mailDomain))
+            TextBoxSMTPPort.Text = CVal(TryLoadValueFromRegistry("SMTP Port", mailDomain))
+            If CVal(TryLoadValueFromRegistry("SMTP Secure Connection", mailDomain)) = 1 Then
                 CheckBoxSMTPSSL.IsChecked = True
             Else
                 CheckBoxSMTPSSL.IsChecked = False
             End If
             ' Any nonzero "SMTP Use Sicily" value turns on authentication, and the value 3 also
             ' selects separate SMTP credentials.
-            If CVal(TryLoadValueFromRegistry("SMTP Use Sicily", email)) <> 0 Then
+            If CVal(TryLoadValueFromRegistry("SMTP Use Sicily", mailDomain)) <> 0 Then
                 CheckBoxRequiresAuth.IsChecked = True
             Else
                 CheckBoxRequiresAuth.IsChecked = False
             End If
-            If CVal(TryLoadValueFromRegistry("SMTP Use Sicily", email)) = 3 Then
+            If CVal(TryLoadValueFromRegistry("SMTP Use Sicily", mailDomain)) = 3 Then
                 ' Changing this checkbox fires its Checked or Unchecked handler, which clears both
                 ' SMTP credential boxes, so the user name must be assigned after this line.
                 CheckBoxUseDiffCredentials.IsChecked = True
@@ -178,7 +178,7 @@ Partial Public Class WindowSetup
                 CheckBoxUseDiffCredentials.IsChecked = False
             End If
             ' Only the SMTP user name is taken from the registry; no password is read.
-            TextBoxSMTPUserName.Text = CString(TryLoadValueFromRegistry("SMTP User Name", email))
+            TextBoxSMTPUserName.Text = CString(TryLoadValueFromRegistry("SMTP User Name", mailDomain))
             MessageBox.Show("", "SMTP settings loaded from windows registry.", Windows.MessageBoxButton.OK, Me)
         Else
             Try
@@ -218,12 +218,12 @@ Partial Public Class WindowSetup
     End Sub
 
     Private Sub ButtonWizardPOP_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonWizardPOP.Click
-        Dim email As String = ExtractDomain(CalbeliaSettings.UserName).ToLower
-        Dim pop3UserName As String = TryLoadValueFromRegistry("POP3 User Name", email)
+        Dim mailDomain As String = ExtractDomain(CalbeliaSettings.UserName).ToLower
+        Dim pop3UserName As String = TryLoadValueFromRegistry("POP3 User Name", mailDomain)
         If pop3UserName IsNot Nothing AndAlso MessageBox.Show("", "POP3 settings founded on windows registry. Try to use them?", Windows.MessageBoxButton.YesNo, Me) = Windows.MessageBoxResult.Yes Then
-            TextBoxPOPServer.Text = CString(TryLoadValueFromRegistry("POP3 Server", email))
-            TextBoxPOPPort.Text = CVal(TryLoadValueFromRegistry("POP3 Port", email))
-            If CVal(TryLoadValueFromRegistry("POP3 Secure Connection", email)) = 1 Then
+            TextBoxPOPServer.Text = CString(TryLoadValueFromRegistry("POP3 Server", mailDomain))
+            TextBoxPOPPort.Text = CVal(TryLoadValueFromRegistry("POP3 Port", mailDomain))
+            If CVal(TryLoadValueFromRegistry("POP3 Secure Connection", mailDomain)) = 1 Then
                 CheckBoxPOPSSL.IsChecked = True
             Else
                 CheckBoxPOPSSL.IsChecked = False
@@ -302,8 +302,7 @@ Partial Public Class WindowSetup
     End Function
 
     Private Function ExtractDomain(ByVal mail As String) As String
-        Dim dominio As String = mail.Substring(mail.LastIndexOf("@") + 1)
-        Return dominio
+        Return mail.Substring(mail.LastIndexOf("@") + 1)
     End Function
 
     Private Sub WindowSetup_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseDown
