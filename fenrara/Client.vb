@@ -698,7 +698,10 @@ Public Class Client
             Case TypeOf job Is P2PJobItemInfoAndDataReceived
                 Dim info As P2PJobItemInfoAndDataReceived = DirectCast(job, P2PJobItemInfoAndDataReceived)
                 Dim download As P2PJobItemFileDownload = _blackBoard.GetDownloadJob(info.From, info.FilePathName)
-                If download IsNot Nothing Then download.LoadInfoAndData(info)
+                If download IsNot Nothing Then
+                    download.LoadInfoAndData(info)
+                    If download.ToRemove Then _blackBoard.UnlockDownloadJob(download.FileOwner)
+                End If
             Case TypeOf job Is P2PJobItemInfoReceived
                 Dim info As P2PJobItemInfoReceived = DirectCast(job, P2PJobItemInfoReceived)
                 Dim download As P2PJobItemFileDownload = _blackBoard.GetDownloadJob(info.From, info.FilePathName)
@@ -713,6 +716,7 @@ Public Class Client
                 If download IsNot Nothing Then
                     download.AddBlock(block)
                     RaiseEvent P2PFileBlockReceived(CLng(download.FileCode), download.TotalBlocks, block.BlockNumber)
+                    If download.ToRemove Then _blackBoard.UnlockDownloadJob(download.FileOwner)
                 End If
             Case TypeOf job Is P2PJobItemAbortReceived
                 Dim abort As P2PJobItemAbortReceived = DirectCast(job, P2PJobItemAbortReceived)
@@ -732,7 +736,7 @@ Public Class Client
 
     ''' <summary>
     ''' Each active download asks for its info, then for the blocks it needs; finished downloads
-    ''' leave, and their owner's next queued download is unlocked.
+    ''' leave (their owner's next queued download was unlocked when they finished).
     ''' </summary>
     Private Sub CheckFiles()
         SyncLock JobLock
@@ -747,11 +751,7 @@ Public Class Client
                     If free > 0 Then download.RequestBlockSequence(_smtpManager, _clientID, free, sequence)
                 End If
             Next
-            Dim owners As List(Of String) = _blackBoard.GetListOfDownloadingJobs().Where(Function(d As P2PJobItemFileDownload) d.ToRemove).Select(Function(d As P2PJobItemFileDownload) d.FileOwner).ToList
             _blackBoard.RemoveItemToRemove()
-            For Each owner As String In owners
-                _blackBoard.UnlockDownloadJob(owner)
-            Next
         End SyncLock
     End Sub
 

@@ -70,6 +70,33 @@ Public Class FileTransferTests
         Assert.Equal(File.ReadAllBytes(SmallFile), File.ReadAllBytes(Downloaded(SmallFile)))
     End Sub
 
+    ''' <summary>
+    ''' Bob downloads a two-block file from Alice meanwhile. Alice's file loop is paused from the
+    ''' moment her first download has asked all its blocks until her upload loop, sending Bob a
+    ''' block after that download finished, has removed it: the second must still start.
+    ''' </summary>
+    <Fact>
+    Public Sub QueueMovesOnWhenUploadLoopRemovesFinishedDownload()
+        Dim alicesFile As String = WriteRandomFile(Path.Combine(Path.GetTempPath(), "calbelia-alice.bin"), fenrara.Constants.DEFAULTBLOCKSIZE + 1000)
+        Alice.Share(Bobs, alicesFile)
+        Alice.Call("SetPauseUploadRequestCheck", True)
+        Bob.Call("SetPauseUploadRequestCheck", True)
+        Bob.Call("StartFileDownload", PeerHost.Id("alice"), alicesFile, True)
+        Alice.Call("StartFileDownload", Bobs, BigFile, True)
+        Alice.Call("StartFileDownload", Bobs, SmallFile, True)
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, BigFile) = "9999"))
+        Alice.Call("SetPauseFileCheck", True)
+        Assert.True(PeerHost.WaitUntil(Function() Alice.UploadRequests(alicesFile) = 2))
+        Bob.Call("SetPauseUploadRequestCheck", False)
+        Assert.True(PeerHost.WaitUntil(Function() File.Exists(Downloaded(BigFile)), 120))
+        Alice.Call("SetPauseUploadRequestCheck", False)
+        Assert.True(PeerHost.WaitUntil(Function() Alice.UploadRequests(alicesFile) < 2))
+        Alice.Call("SetPauseFileCheck", False)
+        Assert.True(PeerHost.WaitUntil(Function() Alice.DownloadStatus(Bobs, SmallFile) Is Nothing))
+        Assert.Equal(File.ReadAllBytes(BigFile), File.ReadAllBytes(Downloaded(BigFile)))
+        Assert.Equal(File.ReadAllBytes(SmallFile), File.ReadAllBytes(Downloaded(SmallFile)))
+    End Sub
+
     <Fact>
     Public Sub AbortDeletesPartialFileAndPeersRequests()
         Bob.Call("SetPauseUploadRequestCheck", True)
